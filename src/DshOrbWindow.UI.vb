@@ -76,6 +76,8 @@ Partial Friend Class DshOrbWindow
         Dim TitleText As New TextBlock With {.Text = "启动鱼", .FontSize = 14, .FontWeight = FontWeights.SemiBold, .Foreground = New SolidColorBrush(Color.FromRgb(74, 80, 92)), .VerticalAlignment = VerticalAlignment.Center, .Margin = New Thickness(0, 0, 14, 0)}
         DockPanel.SetDock(TitleText, Dock.Left)
         Header.Children.Add(TitleText)
+        DockPanel.SetDock(Picker, Dock.Left)
+        Header.Children.Add(Picker)
         Picker.FontSize = 12
         Picker.Height = 28
         Picker.MaxWidth = 240

@@ -49,7 +49,18 @@ Partial Friend Class DshOrbWindow
     End Function
 
     Private Sub RefreshNotifications()
-        Dim Notices = ModTaskNotifications.TaskNotificationSnapshot()
+        ' The picker lists the running linked instances; choosing one shows only its notices.
+        Dim Linked As ModHarness.HarnessWatcher()
+        SyncLock ModHarness.HarnessWatcherList
+            Linked = ModHarness.HarnessWatcherList.Where(Function(Wa) Wa.State = ModHarness.HarnessState.Running AndAlso Wa.Options.LauncherLinkId <> "").ToArray
+        End SyncLock
+        Picker.Visibility = If(Linked.Length = 0, Visibility.Collapsed, Visibility.Visible)
+        If Not Linked.SequenceEqual(Picker.Items.OfType(Of ModHarness.HarnessWatcher)) Then
+            Picker.ItemsSource = New Object() {"全部实例"}.Concat(Linked).ToList
+            Picker.SelectedIndex = 0
+        End If
+        Dim Focused = TryCast(Picker.SelectedItem, ModHarness.HarnessWatcher)
+        Dim Notices = ModTaskNotifications.TaskNotificationSnapshot().Where(Function(N) Focused Is Nothing OrElse CStr(N("instanceId")) = Focused.Options.LauncherLinkId).ToArray
         ' Item 1 is the notice tab, because of the order the constructor adds the tabs.
         DirectCast(Tabs.Items(1), TabItem).Header = If(Notices.Length = 0, "通知", "通知 · " & Notices.Length)
         Dim Area = CurrentOrbWorkArea()

@@ -399,7 +399,7 @@ Public Module ModDistribution
         Dim Result As New List(Of InstalledDistribution)
         ' Every subfolder is returned. A missing or invalid descriptor becomes LoadError instead
         ' of an exception, and Descriptor stays Nothing when parsing fails.
-        For Each dir In Directory.GetDirectories(DistributionLibraryRoot())
+        For Each dir As String In Directory.GetDirectories(DistributionLibraryRoot())
             Dim item As New InstalledDistribution With {.Folder = dir, .Name = Path.GetFileName(dir)}
             Dim DescriptorFile = Path.Combine(dir, DistributionDescriptorName)
             If Not File.Exists(DescriptorFile) Then

@@ -209,7 +209,7 @@ Public Module ModDshEntry
             Dim EntryKey = $"{EntryScopePrefix()}pack:{P}"
             Dim Meta = GetEntryMeta(EntryKey)
             Entries.Add(New DshEntry With {.EntryKey = EntryKey, .Kind = "pack", .Profile = P,
-                .DshVersionDir = If(Meta.VersionDir, GetSelectedVersionDir()),
+                .DshVersionDir = If(String.IsNullOrWhiteSpace(Meta.VersionDir), GetSelectedVersionDir(), Meta.VersionDir),
                 .UpstreamSet = Not String.IsNullOrWhiteSpace(Meta.UpstreamUrl & Meta.UpstreamKey),
                 .AliasText = Meta.AliasText, .PackName = Meta.PackName,
                 .PackVersion = If(String.IsNullOrWhiteSpace(Meta.PackVersion), BackfillPackVersion(EntryKey, P), Meta.PackVersion)})
@@ -1031,7 +1031,7 @@ Public Module ModDshEntry
                 Dim CredentialsPath = ModDshHome.DshHomeForProfileBashExpr(Entry.Profile) & "/.credentials.yaml"
                 WriteDistroTextFile(Distro.Name, ModDshHome.DshProfileDirForBashExpr(Entry.Profile) & "/cordis.patch.yml", NewText)
                 If HasCustomUpstream AndAlso Not String.IsNullOrWhiteSpace(Meta.UpstreamKey) Then
-                    Dim CredentialsContent = ModWsl.RunInDistroBash(Distro.Name, $"cat {ModHarness.QuoteBashArgument(CredentialsPath)} 2>/dev/null || true", 15000).Item2
+                    Dim CredentialsContent = ModWsl.RunInDistroBash(Distro.Name, $"cat {CredentialsPath} 2>/dev/null || true", 15000).Item2
                     WriteDistroTextFile(Distro.Name, CredentialsPath, UpsertCredentialRef(CredentialsContent, WsKeyEnv, Meta.UpstreamKey))
                 End If
             End If

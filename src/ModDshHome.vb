@@ -296,7 +296,7 @@ Public Module ModDshHome
         Dim otherNormal = If(activeNormal = SharedHome, StandaloneHome, SharedHome)
         ' 带 .dshpkcfg 的整合包 profile 归位到各自的独立包 home。
         For Each h In {SharedHome, StandaloneHome}
-            For Each dir In ListProfileDirs(IO.Path.Combine(h, "profiles"))
+            For Each dir As String In ListProfileDirs(IO.Path.Combine(h, "profiles"))
                 If Not IO.File.Exists(IO.Path.Combine(dir, ".dshpkcfg")) Then Continue For
                 Dim name = IO.Path.GetFileName(dir)
                 Dim target = IO.Path.Combine(PackRoot, name, "profiles", name)
@@ -320,7 +320,7 @@ Public Module ModDshHome
         ' comparison is ordinal string equality.
         If Equals(normalProfilesTo, activeProfilesTo) Then Return
         ' 普通 profile 从另一个普通 home 迁移到当前模式的 home。
-        For Each dir In ListProfileDirs(normalProfilesTo)
+        For Each dir As String In ListProfileDirs(normalProfilesTo)
             Dim name = IO.Path.GetFileName(dir)
             If IO.File.Exists(IO.Path.Combine(dir, ".dshpkcfg")) Then Continue For ' 整合包已在上面归位
             Dim target = IO.Path.Combine(activeProfilesTo, name)

@@ -530,7 +530,7 @@ Public Module ModDspack
                                                                                              Using ModPnpmOperations.AcquirePnpmDirectory(ModPnpmOperations.NativePnpmKey(Path.Combine(homeDir, "profiles", Profile)))
                                                                                                  EnsureHarnessSessionsRestored()
                                                                                                  SyncLock HarnessWatcherList
-                                                                                                     If HarnessWatcherList.Any(Function(w) w.Options.Profile = Profile AndAlso (w.State = HarnessState.Idle OrElse w.State = HarnessState.Running)) Then Throw New Exception("请先停止此整合包实例，再覆盖导入。")
+                                                                                                     If HarnessWatcherList.Any(Function(w) w.Options.Profile = Profile AndAlso (w.State = HarnessState.Loading OrElse w.State = HarnessState.Running)) Then Throw New Exception("请先停止此整合包实例，再覆盖导入。")
                                                                                                  End SyncLock
                                                                                                  Using recovery As New ModPnpmOperations.NativePackRecovery(homeDir, Profile)
                                                                                                      recovery.Prepare()
@@ -540,7 +540,7 @@ Public Module ModDspack
                                                                                              End Using
                                                                                          ElseIf Not IsNativeImport AndAlso Manifest.PackType = "profile" Then
                                                                                              SyncLock HarnessWatcherList
-                                                                                                 If HarnessWatcherList.Any(Function(w) w.Options.Profile = Profile AndAlso (w.State = HarnessState.Idle OrElse w.State = HarnessState.Running)) Then Throw New Exception("请先停止此整合包实例，再覆盖导入。")
+                                                                                                 If HarnessWatcherList.Any(Function(w) w.Options.Profile = Profile AndAlso (w.State = HarnessState.Loading OrElse w.State = HarnessState.Running)) Then Throw New Exception("请先停止此整合包实例，再覆盖导入。")
                                                                                              End SyncLock
                                                                                              Using recovery As New ModPnpmOperations.WslPackRecovery(VersionDir.Name, ModDshHome.PackHomeBash(Profile, VersionDir.Name), Profile)
                                                                                                  recovery.Prepare(Task.CreateCancellationToken())
@@ -625,7 +625,7 @@ Public Module ModDspack
 
     Private Function FindInstanceDirWithVersion(NeedV As String, IsNative As Boolean, Distro As ModWsl.WslDistro) As String
         If IsNative Then
-            For Each Dir In ModWinRuntime.ListWinDshVersions()
+            For Each Dir As String In ModWinRuntime.ListWinDshVersions()
                 If ModWinRuntime.WinDshVersionMatches(ModWinRuntime.GetWinDshInstalledVersion(Dir), NeedV) Then Return Dir
             Next
             Return If(ModWinRuntime.WinDshVersionMatches(ModWinRuntime.GetWinDshInstalledVersion(""), NeedV), "", Nothing)

@@ -68,7 +68,7 @@ Public Module ModFrp
         Dim Path As String = IO.Path.Combine(FrpRoot, "manual.dat")
         If Not IO.File.Exists(Path) Then Return Nothing
         Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of ManualFrpOptions)(Text.Encoding.UTF8.GetString(
-            Security.Cryptography.ProtectedData.Unprotect(IO.File.ReadAllBytes(Path), Nothing, Security.Cryptography.DataProtectionScope.CurrentUser)))
+            System.Security.Cryptography.ProtectedData.Unprotect(IO.File.ReadAllBytes(Path), Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser)))
     End Function
 
     Public Async Function DeployFrpAsync(Value As FrpOptions, Progress As Action(Of String)) As Task
@@ -102,7 +102,7 @@ Public Module ModFrp
                     ' demands.
                     Value.Id = "dshl-" & Guid.NewGuid().ToString("N").Substring(0, 16)
                     Dim token(31) As Byte
-                    Using Random = Security.Cryptography.RandomNumberGenerator.Create
+                    Using Random = System.Security.Cryptography.RandomNumberGenerator.Create
                         Random.GetBytes(token)
                     End Using
                     ' 32 random bytes give 64 lowercase hex characters, matching the token check
@@ -272,7 +272,7 @@ Public Module ModFrp
     End Sub
 
     Private Function HashFile(Path As String) As String
-        Using Hasher As Security.Cryptography.SHA256 = Security.Cryptography.SHA256.Create,
+        Using Hasher As System.Security.Cryptography.SHA256 = System.Security.Cryptography.SHA256.Create,
                 Stream = IO.File.OpenRead(Path)
             Return BitConverter.ToString(Hasher.ComputeHash(Stream)).Replace("-", "").ToLowerInvariant
         End Using
@@ -280,9 +280,9 @@ Public Module ModFrp
 
     Private Sub Save(Value As FrpOptions)
         ' CurrentUser DPAPI means only the same Windows account can decrypt the record.
-        Dim Data = Security.Cryptography.ProtectedData.Protect(
+        Dim Data = System.Security.Cryptography.ProtectedData.Protect(
             Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(Value)), Nothing,
-            Security.Cryptography.DataProtectionScope.CurrentUser)
+            System.Security.Cryptography.DataProtectionScope.CurrentUser)
         Dim Configuration As String = IO.Path.Combine(FrpRoot, "deployment.dat")
         Dim Temp As String = Configuration & ".tmp"
         IO.File.WriteAllBytes(Temp, Data)
@@ -299,7 +299,7 @@ Public Module ModFrp
         Dim Path As String = IO.Path.Combine(FrpRoot, "deployment.dat")
         If Not IO.File.Exists(Path) Then Return Nothing
         Dim Value = Newtonsoft.Json.JsonConvert.DeserializeObject(Of FrpOptions)(Text.Encoding.UTF8.GetString(
-            Security.Cryptography.ProtectedData.Unprotect(IO.File.ReadAllBytes(Path), Nothing, Security.Cryptography.DataProtectionScope.CurrentUser)))
+            System.Security.Cryptography.ProtectedData.Unprotect(IO.File.ReadAllBytes(Path), Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser)))
         ' The key file is not checked here because it may have moved. RemoveFrpAsync can supply a
         ' new one.
         ValidateFrpOptions(Value, False)
@@ -421,7 +421,7 @@ Public Module ModFrp
             ' certificate therefore passes, and any other certificate fails even if it chains
             ' correctly.
             Request.ServerCertificateValidationCallback = Function(sender, cert, chain, errors)
-                Using Hasher As Security.Cryptography.SHA256 = Security.Cryptography.SHA256.Create
+                Using Hasher As System.Security.Cryptography.SHA256 = System.Security.Cryptography.SHA256.Create
                     Return BitConverter.ToString(Hasher.ComputeHash(cert.GetRawCertData())).Replace("-", "").ToLowerInvariant = Pin.ToLowerInvariant
                 End Using
             End Function
@@ -535,7 +535,7 @@ Public Module ModFrp
                         Throw New ArgumentException("frpc 配置校验失败，请检查格式、字段和证书文件路径。当前连接未被替换。")
                     End Try
                     Dim Store = IO.Path.Combine(FrpRoot, "manual.dat"), Temp = Store & ".tmp"
-                    IO.File.WriteAllBytes(Temp, Security.Cryptography.ProtectedData.Protect(Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(Value)), Nothing, Security.Cryptography.DataProtectionScope.CurrentUser))
+                    IO.File.WriteAllBytes(Temp, System.Security.Cryptography.ProtectedData.Protect(Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(Value)), Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser))
                     If IO.File.Exists(Store) Then IO.File.Replace(Temp, Store, Nothing) Else IO.File.Move(Temp, Store)
                     Settings.Set("FrpUseManual", True, Nothing)
                     ' A validated URL may end in "/", which is trimmed before the probe path is
@@ -562,7 +562,7 @@ Public Module ModFrp
         End If
         ' Compares the extracted frpc.exe with the same entry inside the digest-checked zip. A
         ' cached executable that was altered after extraction is refused.
-        Using Archive = ZipFile.OpenRead(Package), Hasher = Security.Cryptography.SHA256.Create,
+        Using Archive = ZipFile.OpenRead(Package), Hasher = System.Security.Cryptography.SHA256.Create,
                 Stream = Archive.GetEntry("frp_0.71.0_windows_amd64/frpc.exe").Open
             If HashFile(Frpc) <> BitConverter.ToString(Hasher.ComputeHash(Stream)).
                     Replace("-", "").ToLowerInvariant Then

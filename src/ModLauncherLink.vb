@@ -18,7 +18,9 @@ Public Module ModLauncherLink
 
     Friend Sub PreventSocketInheritance(Socket As Socket)
         ' Mask 1 is the inherit flag and 0 clears it, so launched child processes never hold
-        ' copies of link sockets. A failure throws with the Win32 error.
+        ' copies of link sockets. A failure throws with the Win32 error. Elsewhere .NET already
+        ' opens sockets non-inheritable.
+        If Not OperatingSystem.IsWindows() Then Return
         If Not SetHandleInformation(Socket.Handle, 1UI, 0UI) Then Throw New Win32Exception(Marshal.GetLastWin32Error())
     End Sub
 
@@ -44,7 +46,7 @@ Public Module ModLauncherLink
     Public Function AvailableLauncherLinkIdentity(BaseIdentity As String) As String
         Dim Ids() As String
         SyncLock HarnessWatcherList
-            Ids = HarnessWatcherList.Where(Function(w) w.State = HarnessState.Idle OrElse w.State = HarnessState.Running).Select(Function(w) w.Options.LauncherLinkId).ToArray()
+            Ids = HarnessWatcherList.Where(Function(w) w.State = HarnessState.Loading OrElse w.State = HarnessState.Running).Select(Function(w) w.Options.LauncherLinkId).ToArray()
         End SyncLock
         ' Up to 32 copies. Slot 0 is the bare identity, then "|slot:1" to "|slot:31". The first
         ' candidate whose hashed id no idle or running watcher holds is returned.

@@ -191,7 +191,7 @@ Public Module ModLauncherUpdate
             ' from an earlier run.
             Dim StageDir = Path.Combine(Stage, "stage-" & Guid.NewGuid().ToString("N"))
             Dim Files = PrepareLauncherPackage(ZipPath, StageDir, Release.Hash, Release.Version)
-            Dim Plan As New JObject From {{"target", Paths.Base.TrimEnd("\"c)}, {"stage", StageDir}, {"files", Files}, {"exe", Path.GetFileName(Assembly.GetExecutingAssembly().Location)}}
+            Dim Plan As New JObject From {{"target", Paths.Base.TrimEnd("\"c)}, {"stage", StageDir}, {"files", Files}, {"exe", Path.GetFileName(Environment.ProcessPath)}}
             File.WriteAllText(PlanPath, Plan.ToString(), Encoding.UTF8)
         End Sub, Nothing, ThreadPriority.Normal) With {.ProgressWeight = 1}
         DownloadTask = New LoaderCombo(Of Integer)("更新启动器至 " & Release.Tag, New LoaderBase() {Download, Verify}) With {.Show = True}

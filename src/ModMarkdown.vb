@@ -51,7 +51,7 @@ Public Module ModMarkdown
             Doc.Blocks.Add(New Paragraph With {.Margin = New Thickness(0, 4, 0, 14), .FontSize = 1, .LineHeight = 1, .BorderThickness = New Thickness(0, 0, 0, 1), .BorderBrush = ThemeBrush(Owner, "ColorBrushGray5", "ColorBrushGray8")})
             Return Index + 1
         End If
-        Dim HeadingMatch = Regex.Match(Line, "^(#{1,6})\s+(.*?)\s*#*\s*$")
+        Dim HeadingMatch = Regex.Match(Line, "^(#{1,6})\s+(.*?)(?:\s+#+)?\s*$")
         If HeadingMatch.Success Then
             Dim Level = HeadingMatch.Groups(1).Length
             Dim Head As New Paragraph With {.FontSize = HeadingSize(Level), .FontWeight = FontWeights.SemiBold, .Margin = If(Level <= 2, New Thickness(0, 14, 0, 8), New Thickness(0, 12, 0, 6))}
@@ -556,7 +556,7 @@ Public Module ModMarkdown
             If CloseIndex <= Pos + Mark.Length Then Continue For
             Dim Content = Text.Substring(Pos + Mark.Length, CloseIndex - Pos - Mark.Length)
             If Content.Trim() = "" Then Continue For '内容不应是纯空白
-            If Mark.StartsWith("_") AndAlso Char.IsLetterOrDigit(Content(Content.Length - 1)) Then Continue For
+            If Mark.StartsWith("_") AndAlso CloseIndex + Mark.Length < Text.Length AndAlso Char.IsLetterOrDigit(Text(CloseIndex + Mark.Length)) Then Continue For
             Dim Kind = "i"
             If Mark.Length = 3 Then
                 Kind = "bi"

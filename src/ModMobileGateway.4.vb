@@ -44,7 +44,7 @@ Partial Public Module ModMobileGateway
         ' after the phone is gone.
         Task.Run(Function()
             Try
-                Call LauncherInstance.InvokeRemote(Instance, Method, New JObject() From {{Field, Id}}, CancellationToken.None)
+                Call RequestLauncherInstanceAsync(Instance, Method, New JObject() From {{Field, Id}})
             Catch
             End Try
             Return Task.CompletedTask

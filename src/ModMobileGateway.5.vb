@@ -80,7 +80,7 @@ Partial Module ModMobileGateway
                     End If
                     Clients.Add(Client)
                 End SyncLock
-                Task.Run(Function() ServeMobile(Client, Epoch))
+                Task.Run(Function() HandleMobile(Client, Epoch))
             Loop
         Catch ex As SocketException
         Catch ex As ObjectDisposedException

@@ -35,7 +35,7 @@ Partial Public Module ModMobileGateway
                 SyncLock Gate
                     cert = Certificate
                 End SyncLock
-                Await tls.AuthenticateAsServerAsync(cert, False, Security.Authentication.SslProtocols.Tls12, False)
+                Await tls.AuthenticateAsServerAsync(cert, False, System.Security.Authentication.SslProtocols.Tls12, False)
 
                 ' The header is read one byte at a time so no body or WebSocket frame bytes are
                 ' pulled from the stream early. It is capped at 8192 bytes.
@@ -186,7 +186,7 @@ Partial Public Module ModMobileGateway
                     Return
                 End If
                 Dim accept As String
-                Using sha As Security.Cryptography.SHA1 = Security.Cryptography.SHA1.Create()
+                Using sha As System.Security.Cryptography.SHA1 = System.Security.Cryptography.SHA1.Create()
                     ' Sec-WebSocket-Accept is base64(SHA-1(key + the fixed RFC 6455 GUID)).
                     accept = Convert.ToBase64String(sha.ComputeHash(Encoding.ASCII.GetBytes(wsKey & "258EAFA5-E914-47DA-95CA-C5AB0DC85B11")))
                 End Using

@@ -96,6 +96,7 @@ Partial Public Module ModMobileGateway
                     If Not IsIdentifier(params("contentId")) OrElse Not Session.Contents.TryGetValue(ResourceKey(instance, CStr(params("contentId"))), deadline) OrElse deadline <= DateTime.UtcNow Then Session.Wire.Send(Failure(id, "CONTENT_NOT_OWNED")) : Return
                     If method = "content.read" Then
                         If params("length") Is Nothing Then params("length") = 49152
+                        If params("offset") Is Nothing Then params("offset") = 0
                         If params("offset") IsNot Nothing AndAlso params("offset").Type <> JTokenType.Integer OrElse CLng(params("offset")) < 0 OrElse
                            params("length") IsNot Nothing AndAlso params("length").Type <> JTokenType.Integer Then Session.Wire.Send(Failure(id, "INVALID_PARAMS")) : Return
                         Dim length As Long = CLng(params("length"))

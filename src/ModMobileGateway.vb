@@ -177,7 +177,7 @@ Partial Public Module ModMobileGateway
             Dim CurrentListener = Listener
             Dim CurrentGeneration = Generation
             AddHandler ModLauncherLink.LauncherLinkEventReceived, AddressOf ForwardEvent
-            Task.Run(Async Function() Await AcceptLoop(CurrentListener, CurrentGeneration))
+            Task.Run(Function() AcceptMobile(CurrentListener, CurrentGeneration))
             Return CType(Listener.LocalEndpoint, IPEndPoint).Port
         End SyncLock
     End Function

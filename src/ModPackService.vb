@@ -440,7 +440,7 @@ Public Module ModPackService
                 Thread.Sleep(500)
             End Try
         End While
-        Throw New Exception($"整合包服务 {Def.Name} 在 {Def.ReadyTimeoutMs \ 1000} 秒内没有就绪（健康检查 {Url} 始终失败）。")
+        Throw New Exception($"整合包服务 {Def.Name} 在 {Math.Max(5000, Def.ReadyTimeoutMs) \ 1000} 秒内没有就绪（健康检查 {Url} 始终失败）。")
     End Sub
 
     ''' <summary>停止入口 <paramref name="EntryKey"/> 的全部服务；无登记进程时没有任何动作。</summary>

@@ -111,7 +111,7 @@ Friend Module ModTray
             Dim CountRunning As Integer
             SyncLock HarnessWatcherList
                 ' Idle instances count as active too, and the lock guards the shared watcher list.
-                CountRunning = HarnessWatcherList.Where(Function(w) w.State = ModHarness.HarnessState.Idle OrElse w.State = ModHarness.HarnessState.Running).Count
+                CountRunning = HarnessWatcherList.Where(Function(w) w.State = ModHarness.HarnessState.Loading OrElse w.State = ModHarness.HarnessState.Running).Count
             End SyncLock
             TrayIcon.Text = If(CountRunning > 0, $"DSHL - {CountRunning} 个实例运行中", "DSHL - 无实例运行")
         Catch

@@ -1112,6 +1112,13 @@ InstallValidation:
             Logger.Info($"[WinRuntime] dsh {Version} 安装完成（实例「{EffectiveName}」：{TargetDir}）", LogBehavior.None)
             Loader.Progress = 1.0
         End Using
+        ' A new version that supports the launcher link gets the bundled link plugin right away;
+        ' the version itself is installed either way.
+        Try
+            If ModLauncherLink.SupportsLauncherPlugin(Version) Then ModLauncherLink.InstallNewNativeLauncherPlugin(EffectiveName)
+        Catch ex As Exception
+            Logger.Warn(ex, "[WinRuntime] 为新版本安装启动器连接插件失败", LogBehavior.ToastIfDebug)
+        End Try
     End Sub
 
     ''' <summary>解析 npm 当前最新 dsh 版本。</summary>

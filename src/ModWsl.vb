@@ -564,7 +564,7 @@ Public Module ModWsl
     Public Function BestDshVersionDir(Dirs As List(Of String)) As String
         If Dirs Is Nothing OrElse Dirs.Count = 0 Then Return ""
         Dim Latest = ""
-        For Each Dir In Dirs
+        For Each Dir As String In Dirs
             Try
                 ' Normalisation serves only as a check here: Tree names it rejects are skipped. If
                 ' none pass, for example only "latest", the first entry is returned.
@@ -614,15 +614,16 @@ Public Module ModWsl
 
 #Region "自动安装 WSL 环境"
 
-    ''' <summary>创建安装 WSL 环境的加载器（启用 WSL 功能 → 安装发行版 → 安装 Node.js → 复检）</summary>
+    ''' <summary>创建安装 WSL 环境的加载器（启用 WSL 功能 → 安装发行版 → 安装 Node.js → 安装 dsh → 复检）</summary>
     Public Function CreateWslInstallLoader() As LoaderCombo(Of Integer)
-        ' Progress weights are 2, 8, 8 and 1, for a total of 19. The Ubuntu and Node steps each
-        ' cover 8/19, about 42%.
+        ' Progress weights are 2, 8, 8, 8 and 1, for a total of 27. The Ubuntu, Node and dsh steps
+        ' each cover 8/27, about 30%.
         Dim EnableTask As New LoaderTask(Of Integer, Integer)("启用 WSL 功能", AddressOf WslInstallEnable, Nothing, ThreadPriority.Normal) With {.ProgressWeight = 2}
         Dim DistroTask As New LoaderTask(Of Integer, Integer)("安装 Ubuntu 发行版", AddressOf WslInstallDistro, Nothing, ThreadPriority.Normal) With {.ProgressWeight = 8}
         Dim NodeTask As New LoaderTask(Of Integer, Integer)("安装 Node.js 22", AddressOf WslInstallNode, Nothing, ThreadPriority.Normal) With {.ProgressWeight = 8}
+        Dim DshTask As New LoaderTask(Of Integer, Integer)("安装 DeepSeek Harness", AddressOf WslInstallDsh, Nothing, ThreadPriority.Normal) With {.ProgressWeight = 8}
         Dim RecheckTask As New LoaderTask(Of Integer, Integer)("复检运行环境", AddressOf WslInstallRecheck, Nothing, ThreadPriority.Normal) With {.ProgressWeight = 1}
-        Return New LoaderCombo(Of Integer)("WSL 环境自动安装", New LoaderBase() {EnableTask, DistroTask, NodeTask, RecheckTask}) With {.Show = True}
+        Return New LoaderCombo(Of Integer)("WSL 环境自动安装", New LoaderBase() {EnableTask, DistroTask, NodeTask, DshTask, RecheckTask}) With {.Show = True}
     End Function
 
     Private Sub WslInstallEnable(Loader As LoaderTask(Of Integer, Integer))

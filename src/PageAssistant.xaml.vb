@@ -83,6 +83,29 @@ Inherits MyPageRight
         RemoveHandler ModCassie.CassieChanged, AddressOf SharedChatChanged
     End Sub
 
+    '标题栏按钮
+    Private Sub BtnSave_Click() Handles BtnSave.Click
+        FrmAssistantLeft.ItemUpstream.IsSelected = True
+    End Sub
+    Private Sub BtnClearChat_Click() Handles BtnClearChat.Click
+        ClearChat()
+    End Sub
+    Private Sub BtnRefreshKnowledge_Click() Handles BtnRefreshKnowledge.Click
+        RunInNewThread(Sub()
+                           Try
+                               Dim Target = ModPluginExperience.CapturePluginTarget()
+                               Hint($"已重新读取 {Target.Display} 的插件列表（{ModPluginExperience.ReadInstalledPlugins(Target).Count} 个）", HintType.Green)
+                           Catch ex As Exception
+                               Hint("读取插件列表失败：" & ex.Message, HintType.Red)
+                           End Try
+                       End Sub, "刷新插件信息")
+    End Sub
+
+    '权限模式：与 ModOrbAgent 写入同一设置，值为所选序号
+    Private Sub ComboPermission_SelectionChanged() Handles ComboPermission.SelectionChanged
+        If ComboPermission.SelectedIndex >= 0 Then Settings.Set("AssistantPermissionMode", ComboPermission.SelectedIndex.ToString, Nothing)
+    End Sub
+
     '中止
     Private Sub StopChat(sender As Object, e As EventArgs) Handles BtnStop.Click
         ModCassie.StopCassie()

@@ -50,7 +50,7 @@ Public Class PageLaunchRight
         Try
             Dim AliveWatchers As List(Of HarnessWatcher)
             SyncLock HarnessWatcherList
-                AliveWatchers = HarnessWatcherList.Where(Function(w) w.State = HarnessState.Wait OrElse w.State = HarnessState.Running).ToList
+                AliveWatchers = HarnessWatcherList.Where(Function(w) w.State = HarnessState.Loading OrElse w.State = HarnessState.Running).ToList
             End SyncLock
             Dim Items As New List(Of HarnessInstanceItem)
             For Each Watcher In AliveWatchers
@@ -82,7 +82,7 @@ Public Class PageLaunchRight
     Private Sub InstanceOpen_Click(sender As Object, e As RoutedEventArgs)
         Dim Watcher = TryCast(DirectCast(sender, Button).Tag, HarnessWatcher)
         If Watcher Is Nothing Then Exit Sub
-        If (Watcher.State <> HarnessState.Wait AndAlso Watcher.State <> HarnessState.Running) OrElse String.IsNullOrWhiteSpace(Watcher.WebUrl) Then
+        If (Watcher.State <> HarnessState.Loading AndAlso Watcher.State <> HarnessState.Running) OrElse String.IsNullOrWhiteSpace(Watcher.WebUrl) Then
             Hint("实例尚未就绪，请稍候……", HintType.Red, True)
             RefreshHealth()
             Exit Sub

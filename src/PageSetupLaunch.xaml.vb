@@ -126,7 +126,7 @@ Public Class PageSetupLaunch
         If AniControlEnabled Then Return
         If ComboDshHomeMode.SelectedItem Is Nothing Then Return
         ' Index 1 means Independent, and any other index means Shared.
-        Dim Target = CType(If(ComboDshHomeMode.SelectedIndex = 1, DshHomeModes.Independent, DshHomeModes.Shared), DshHomeModes)
+        Dim Target = CType(If(ComboDshHomeMode.SelectedIndex = 1, DshHomeModes.Independent, DshHomeModes.Common), DshHomeModes)
         If Target = GetDshHomeMode() Then Return
         ' The mode is stored before migration starts on a background thread. A failed migration
         ' does not restore the previous mode.
@@ -135,7 +135,7 @@ Public Class PageSetupLaunch
         RunInNewThread(
         Sub()
             Try
-                MigrateDshHomes()
+                MigrateDshHomes(Nothing)
                 RunInUi(Sub() Hint("普通环境的数据目录已切换并迁移完成。", HintType.Green))
             Catch ex As Exception
                 RunInUi(Sub() Hint($"数据目录迁移失败：{ex.Message}", HintType.Red))
@@ -491,7 +491,7 @@ Public Class PageSetupLaunch
             Dim Gap = WslEnvGap()
             ' An empty gap means nothing is missing.
             If Gap = "" Then
-                LabWslStatus.Text = $"就绪：{WslDistros.Count(Function(d) d.IsNodeVersionOk)}/{WslDistros.Count} 个发行版的 Node.js 满足要求"
+                LabWslStatus.Text = $"就绪：{WslDistros.Where(Function(d) d.IsNodeVersionOk).Count}/{WslDistros.Count} 个发行版的 Node.js 满足要求"
                 BtnWslInstall.Text = "重装 / 修复 WSL2 环境"
             Else
                 LabWslStatus.Text = $"未就绪：缺少 {Gap}"
@@ -584,7 +584,7 @@ Public Class PageSetupLaunch
 
     Private Sub PageSetupLaunch_WslInit(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' Detection starts by itself only while the status is still unknown and no run is active.
-        If Not WslRefreshWorker.Running AndAlso WslStatus = WslEnvStatus.Unknown Then
+        If Not WslRefreshWorker.Running AndAlso WslStatus = WslStates.Unknown Then
             Try
                 WslRefreshWorker.Start()
             Catch ex As Exception

@@ -1,0 +1,3 @@
+Public Class MyComboBox
+    Inherits ComboBox
+End Class

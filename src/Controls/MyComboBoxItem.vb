@@ -1,0 +1,3 @@
+Public Class MyComboBoxItem
+    Inherits ComboBoxItem
+End Class
