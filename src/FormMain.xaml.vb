@@ -13,6 +13,8 @@ Public Class FormMain
         Assistant
         VersionSelect
         VersionSetup
+        Plugin
+        Market
     End Enum
 
     ''' <summary>子页面编号。值与左侧页面的 Tag 一一对应（PageAssistantLeft.xaml 的 0/80/110/140）。</summary>
@@ -183,7 +185,7 @@ Public Class FormMain
 
     Private ChangingTopButton As Boolean = False
 
-    Private Sub TopButton_Checked(sender As Object, e As RoutedEventArgs) Handles BtnPageLaunch.Checked, BtnPageDownload.Checked, BtnPageSetup.Checked, BtnPageAssistant.Checked
+    Private Sub TopButton_Checked(sender As Object, e As RoutedEventArgs) Handles BtnPageLaunch.Checked, BtnPageDownload.Checked, BtnPageSetup.Checked, BtnPageAssistant.Checked, BtnPagePlugin.Checked, BtnPageMarket.Checked
         If ChangingTopButton OrElse Not IsLoaded Then Return
         Dim Target As PageType
         If sender Is BtnPageLaunch Then
@@ -192,6 +194,10 @@ Public Class FormMain
             Target = PageType.Download
         ElseIf sender Is BtnPageSetup Then
             Target = PageType.Setup
+        ElseIf sender Is BtnPagePlugin Then
+            Target = PageType.Plugin
+        ElseIf sender Is BtnPageMarket Then
+            Target = PageType.Market
         Else
             Target = PageType.Assistant
         End If
@@ -217,7 +223,7 @@ Public Class FormMain
             Case PageType.Launch
                 If FrmLaunchLeft Is Nothing Then FrmLaunchLeft = New PageLaunchLeft
                 Return FrmLaunchLeft
-            Case PageType.Download
+            Case PageType.Download, PageType.Plugin, PageType.Market
                 Return Nothing
             Case PageType.Setup
                 If FrmSetupLeft Is Nothing Then FrmSetupLeft = New PageSetupLeft
@@ -245,6 +251,12 @@ Public Class FormMain
             Case PageType.Download
                 If FrmDownloadHarness Is Nothing Then FrmDownloadHarness = New PageDownloadHarness
                 Return FrmDownloadHarness
+            Case PageType.Plugin
+                If FrmPlugin Is Nothing Then FrmPlugin = New PagePlugin
+                Return FrmPlugin
+            Case PageType.Market
+                If FrmMarket Is Nothing Then FrmMarket = New PageMarket
+                Return FrmMarket
             Case PageType.VersionSelect
                 If FrmDshSelectRight Is Nothing Then FrmDshSelectRight = New PageDshSelectRight
                 Return FrmDshSelectRight
@@ -284,6 +296,8 @@ Public Class FormMain
             BtnPageDownload.IsChecked = (Type = PageType.Download)
             BtnPageSetup.IsChecked = (Type = PageType.Setup)
             BtnPageAssistant.IsChecked = (Type = PageType.Assistant)
+            BtnPagePlugin.IsChecked = (Type = PageType.Plugin)
+            BtnPageMarket.IsChecked = (Type = PageType.Market)
             ChangingTopButton = False
             '左栏
             If PageLeft IsNot Left Then
@@ -300,7 +314,7 @@ Public Class FormMain
         End Try
     End Sub
 
-    Private Sub PageChangeRight(Target As MyPageRight)
+    Public Sub PageChangeRight(Target As MyPageRight)
         If PanMainRight.Child Is Target Then
             PageRight = Target
             Return

@@ -378,7 +378,7 @@ Public Module ModDistribution
         Loader.Start(TargetDir, False)
 
         LoaderTaskbarAdd(Loader)
-        FrmMain.BtnExtraDownload.ShowRefresh()
+        RefreshTaskButton()
         Return Loader
     End Function
 

@@ -555,7 +555,7 @@ Public Module ModDspack
         Dim Temp As New LoaderCombo(Of String)(LoaderName, {RunPackImport}) With {.Show = True}
         Temp.Start(Manifest.Name)
         LoaderTaskbarAdd(Temp)
-        FrmMain.BtnExtraDownload.ShowRefresh()
+        RefreshTaskButton()
         Return Temp
     End Function
 

@@ -23,6 +23,8 @@ Public Module ModMain
     Public FrmInstanceOverall As PageInstanceDshOverall = Nothing
     Public FrmInstanceSetup As PageInstanceDshSetup = Nothing
     Public FrmDownloadHarness As PageDownloadHarness = Nothing
+    Public FrmPlugin As PagePlugin = Nothing
+    Public FrmMarket As PageMarket = Nothing
 
 #End Region
 
@@ -39,7 +41,20 @@ Public Module ModMain
     ''' </summary>
     Public Sub Hint(Text As String, Optional Type As HintType = HintType.Blue, Optional Log As Boolean = True)
         If Log Then Logger.Info($"[Hint] {Text}")
+        If UiDispatcher Is Nothing Then Return
         RunInUi(Sub() FrmMain?.ShowHint(Text, Type))
+    End Sub
+
+    ''' <summary>
+    ''' 刷新主窗口的任务按钮。可在任意线程调用；界面尚未启动时不做任何事。
+    ''' </summary>
+    Public Sub RefreshTaskButton()
+        If UiDispatcher IsNot Nothing Then RefreshTaskButtonUi()
+    End Sub
+    ' Kept apart so that the code of a caller never names the window types unless the UI runs.
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Sub RefreshTaskButtonUi()
+        FrmMain?.BtnExtraDownload.ShowRefresh()
     End Sub
 
 #End Region
@@ -51,11 +66,15 @@ Public Module ModMain
     ''' 界面尚未启动时无法询问用户，返回 Nothing。
     ''' </summary>
     Private Function RunDialog(Of T)(Show As Func(Of T)) As T
-        Dim App = System.Windows.Application.Current
-        If App Is Nothing Then
+        If UiDispatcher Is Nothing Then
             Logger.Warn("界面尚未启动，无法显示对话框", LogBehavior.None)
             Return Nothing
         End If
+        Return RunDialogUi(Show)
+    End Function
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Function RunDialogUi(Of T)(Show As Func(Of T)) As T
+        Dim App = System.Windows.Application.Current
         If App.Dispatcher.CheckAccess() Then Return Show()
         Return App.Dispatcher.Invoke(Show)
     End Function

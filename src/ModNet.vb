@@ -222,15 +222,18 @@ Public Module ModNet
 
         Private Sub DownloadFrom(Url As String, TempPath As String, Token As CancellationToken, Progress As Action(Of Double))
             Using Request As New HttpRequestMessage(HttpMethod.Get, Url)
-                ' The timeout covers the response headers; the body then reads with the task's token.
+                ' The timeout covers the response headers; each read of the body has its own.
                 Using Response = Send(Request, 30000, Token, HttpCompletionOption.ResponseHeadersRead)
                     Response.EnsureSuccessStatusCode()
                     Dim Total = If(Response.Content.Headers.ContentLength, -1L)
-                    Using Source = Response.Content.ReadAsStream(Token), Target As New FileStream(TempPath, FileMode.Create, FileAccess.Write, FileShare.None)
+                    Using Source = Response.Content.ReadAsStream(Token), Target As New FileStream(TempPath, FileMode.Create, FileAccess.Write, FileShare.None),
+                          ReadTimeout = CancellationTokenSource.CreateLinkedTokenSource(Token)
                         Dim Buffer(81919) As Byte
                         Dim Received As Long = 0
                         Do
-                            Dim Count = Source.ReadAsync(Buffer, 0, Buffer.Length, Token).GetAwaiter().GetResult()
+                            ' A read that stalls for 30 s fails this address.
+                            ReadTimeout.CancelAfter(30000)
+                            Dim Count = Source.ReadAsync(Buffer, 0, Buffer.Length, ReadTimeout.Token).GetAwaiter().GetResult()
                             If Count = 0 Then Exit Do
                             Target.Write(Buffer, 0, Count)
                             Received += Count

@@ -177,20 +177,17 @@ Public Class PageDshSelectRight
             Return
         End If
         Profile = Profile.Trim()
-        If IsRunning(Function(o) o.Profile = Profile) Then
-            Hint("请先停止使用该环境的实例，再删除。", HintType.Red, True)
-            Return
-        End If
         Dim IsNative = IsWinRuntimeMode()
         Dim Distro = If(DistroName, SelectedDistro?.Name)
         If Not IsNative AndAlso String.IsNullOrEmpty(Distro) Then
             Hint("没有可用的 WSL 发行版。", HintType.Red, True)
             Return
         End If
-        If MyMsgBox($"确定要删除整合包环境「{Profile}」吗？" & vbCrLf & "其中的插件、配置与数据都会被删除，且无法恢复。", "删除整合包", "删除", "取消", "", True) <> 1 Then Return
+        If MyMsgBox($"确定要删除整合包环境「{Profile}」吗？" & vbCrLf & "其中的插件、配置与数据都会被删除，且无法恢复。" & If(IsRunning(Function(o) o.Profile = Profile), vbCrLf & "使用该环境的运行中实例会先被停止。", ""), "删除整合包", "删除", "取消", "", True) <> 1 Then Return
         Dim Entry As New DshEntry With {.EntryKey = NormalizeEntryKey("pack:" & Profile), .Kind = "pack", .Profile = Profile}
         RunInNewThread(Sub()
                            Try
+                               HarnessKillProfile(Profile)
                                If IsNative Then
                                    ' A pack profile lives in its own home, which goes with it.
                                    Dim Target = If(IsProfileInPackHomeNative(Profile), PackHomeNative(Profile), DshProfileDirForNative(Profile))

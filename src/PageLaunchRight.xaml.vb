@@ -190,10 +190,10 @@ Public Class PageLaunchRight
 
 #Region "整合包教程"
     '打开教程
-    Private Sub BtnPackTutorial_Click(sender As Object, e As EventArgs) Handles BtnImportPack.Click, BtnCreatePack.Click, BtnExportPack.Click
+    Private Sub BtnPackTutorial_Click(sender As Object, e As EventArgs) Handles BtnImportPack.Click, BtnCreatePack.Click, BtnExportPack.Click, BtnWhatIsPack.Click
         Dim Topic = ""
-        If TypeOf sender Is MyButton Then
-            Dim Tag = DirectCast(sender, MyButton).Tag
+        If TypeOf sender Is FrameworkElement Then
+            Dim Tag = DirectCast(sender, FrameworkElement).Tag
             If Tag IsNot Nothing Then Topic = Tag.ToString()
         End If
         If String.IsNullOrWhiteSpace(Topic) Then Exit Sub

@@ -20,10 +20,6 @@ Public Class PageMarket
 
     ''' <summary>Shows the pack's detail page in the main window's right pane.</summary>
     Private Sub OpenDetail(Pack As ModPackMarket.MarketPack)
-        Dim Detail As New PageMarketDetail(Pack)
-        Me.PageOnForceExit()
-        FrmMain.PageRight = Detail
-        FrmMain.PanMainRight.Child = Detail
-        Detail.PageOnEnter()
+        FrmMain.PageChangeRight(New PageMarketDetail(Pack))
     End Sub
 End Class

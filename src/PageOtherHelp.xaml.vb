@@ -12,6 +12,26 @@ Public Class PageOtherHelp
         Previous = FrmMain.PageCurrent
         CardHelp.Title = Entry.Title
         TextHelp.Document = ModMarkdown.Render(Entry.Content, "", "", Me)
+        PanExport.Visibility = If(Entry.Title = "整合包导出", Visibility.Visible, Visibility.Collapsed)
+    End Sub
+
+    ''' <summary>Exports the current entry's profile as a .dspack, or as a folder with a git repository.</summary>
+    Private Sub BtnExport_Click(sender As Object, e As MouseButtonEventArgs) Handles BtnExportDspack.Click, BtnExportRepo.Click
+        Dim Profile = CurrentEntryProfile()
+        If Profile = "" Then Hint("请先在启动页选择要导出的版本。", HintType.Red) : Return
+        Dim Folder = MeloongCore.Wpf.Dialogs.SelectFolder("选择导出位置")?.FirstOrDefault()
+        If String.IsNullOrEmpty(Folder) Then Return
+        Dim AsRepo = sender Is BtnExportRepo
+        Dim Distro = If(IsWinRuntimeMode(), Nothing, ModWsl.SelectedDistro)
+        RunInNewThread(Sub()
+                           Try
+                               Dim Result = If(AsRepo, ExportProfileToRepo(Profile, Distro, Folder), ExportProfileToDspack(Profile, Distro, Folder))
+                               Hint("整合包已导出：" & Result, HintType.Green)
+                               OpenExplorer(Result)
+                           Catch ex As Exception
+                               Logger.Error(ex, "导出整合包失败", LogBehavior.AlertThenFeedback)
+                           End Try
+                       End Sub, "导出整合包")
     End Sub
 
     ''' <summary>Shows a help topic in the right pane. Can be called from any thread.</summary>
@@ -118,12 +138,10 @@ Public Module ModHelp
     Private Const HelpExport As String =
 "# 导出整合包
 
-导出就是把一个配置好的插件环境按 .dspack 格式打包：
+导出就是把启动页当前选中版本的插件环境打包，分享给他人或在其他电脑上导入：
 
-1. 在「版本选择」中找到该版本，打开「版本设置 → 概览」，用文件夹按钮打开它的插件环境目录。
-2. 新建一个文件夹，放入 `dspack.json` 与 `manifest.json`（写法见「创建新整合包」），在清单的 `dependencies` 中列出要带上的插件。
-3. 把需要随包分发的文件（如 `cordis.patch.yml`）放进 `overrides/`。
-4. 不要放入 `node_modules`、`.credentials.yaml`、`settings.yaml`、`.env` 等含密钥或可重新生成的内容。
-5. 把文件夹打包为 zip 并改扩展名为 `.dspack`；也可以在另一台电脑上用「从文件夹导入整合包」直接导入这个文件夹。"
+1. 在启动页选中要导出的版本。
+2. 点击下方「导出为 .dspack」得到一个整合包文件，或点击「导出为 Git 仓库」得到一个带清单的文件夹（已初始化为 Git 仓库）。
+3. 密钥与可重新生成的内容（如 `node_modules`、`.credentials.yaml`）不会被打包。"
 
 End Module
