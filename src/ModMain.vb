@@ -5,26 +5,26 @@ Public Module ModMain
 
 #Region "窗体与页面"
 
-    Public FrmMain As FormMain = Nothing
+    Public FrmMain As FormMain
 
-    Public FrmLaunchLeft As PageLaunchLeft = Nothing
-    Public FrmLaunchRight As PageLaunchRight = Nothing
-    Public FrmSetupLeft As PageSetupLeft = Nothing
-    Public FrmSetupLaunch As PageSetupLaunch = Nothing
-    Public FrmAboutDshl As PageAboutDshl = Nothing
-    Public FrmAssistantLeft As PageAssistantLeft = Nothing
-    Public FrmAssistant As PageAssistant = Nothing
-    Public FrmAssistantUpstream As PageAssistantUpstream = Nothing
-    Public FrmAssistantOrb As PageAssistantOrb = Nothing
-    Public FrmAssistantMobile As PageAssistantMobile = Nothing
-    Public FrmDshSelectLeft As PageDshSelectLeft = Nothing
-    Public FrmDshSelectRight As PageDshSelectRight = Nothing
-    Public FrmInstanceLeft As PageInstanceLeft = Nothing
-    Public FrmInstanceOverall As PageInstanceDshOverall = Nothing
-    Public FrmInstanceSetup As PageInstanceDshSetup = Nothing
-    Public FrmDownloadHarness As PageDownloadHarness = Nothing
-    Public FrmPlugin As PagePlugin = Nothing
-    Public FrmMarket As PageMarket = Nothing
+    Public FrmLaunchLeft As PageLaunchLeft
+    Public FrmLaunchRight As PageLaunchRight
+    Public FrmSetupLeft As PageSetupLeft
+    Public FrmSetupLaunch As PageSetupLaunch
+    Public FrmAboutDshl As PageAboutDshl
+    Public FrmAssistantLeft As PageAssistantLeft
+    Public FrmAssistant As PageAssistant
+    Public FrmAssistantUpstream As PageAssistantUpstream
+    Public FrmAssistantOrb As PageAssistantOrb
+    Public FrmAssistantMobile As PageAssistantMobile
+    Public FrmDshSelectLeft As PageDshSelectLeft
+    Public FrmDshSelectRight As PageDshSelectRight
+    Public FrmInstanceLeft As PageInstanceLeft
+    Public FrmInstanceOverall As PageInstanceDshOverall
+    Public FrmInstanceSetup As PageInstanceDshSetup
+    Public FrmDownloadHarness As PageDownloadHarness
+    Public FrmPlugin As PagePlugin
+    Public FrmMarket As PageMarket
 
 #End Region
 
@@ -259,7 +259,7 @@ Public Module ModMain
 #Region "更新与任务"
 
     ''' <summary>更新包已下载校验，等待重启（或退出时）应用。</summary>
-    Public IsUpdateWaitingRestart As Boolean = False
+    Public IsUpdateWaitingRestart As Boolean
 
     ''' <summary>应用已就绪的启动器更新；Restart 为 True 时立即退出并重启。</summary>
     Public Sub UpdateRestart(Restart As Boolean)
