@@ -163,6 +163,19 @@ Public Class PageLaunchRight
             AddHandler MenuConnect.Click, Sub() RestartHarnessInstance(Watcher, True)
             Menu.Items.Add(MenuConnect)
         End If
+        '原生实例可装入智能悬浮球插件，重启实例后生效
+        If Watcher.Options.UseWindowsRuntime Then
+            Dim MenuOrb As New MenuItem() With {.Header = "安装智能悬浮球插件"}
+            AddHandler MenuOrb.Click, Sub() RunInNewThread(Sub()
+                                                                Try
+                                                                    InstallOrbAgent(Watcher)
+                                                                    Hint("智能悬浮球插件已安装，重启实例后生效。", HintType.Green)
+                                                                Catch ex As Exception
+                                                                    Logger.Error(ex, "安装智能悬浮球插件失败", LogBehavior.AlertThenFeedback)
+                                                                End Try
+                                                            End Sub, "安装智能悬浮球插件")
+            Menu.Items.Add(MenuOrb)
+        End If
         Btn.ContextMenu = Menu
         Menu.IsOpen = True
         e.Handled = True
