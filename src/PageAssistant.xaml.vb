@@ -101,11 +101,6 @@ Inherits MyPageRight
                        End Sub, "刷新插件信息")
     End Sub
 
-    '权限模式：与 ModOrbAgent 写入同一设置，值为所选序号
-    Private Sub ComboPermission_SelectionChanged() Handles ComboPermission.SelectionChanged
-        If ComboPermission.SelectedIndex >= 0 Then Settings.Set("AssistantPermissionMode", ComboPermission.SelectedIndex.ToString, Nothing)
-    End Sub
-
     '中止
     Private Sub StopChat(sender As Object, e As EventArgs) Handles BtnStop.Click
         ModCassie.StopCassie()
