@@ -151,7 +151,8 @@ Public Module ModLauncherUpdate
                 ' "." and ".." pass the pattern, so they are rejected separately. Duplicates are
                 ' compared case-insensitively, as Windows paths are.
                 If Not Regex.IsMatch(Name, "^[A-Za-z0-9 _.\-]+$") OrElse Name = "." OrElse Name = ".." OrElse Not Names.Add(Name) Then Throw New Exception("更新包包含重复文件或非法路径。")
-                If Name <> "PCL-Deepseek-Harness-Launcher.exe" AndAlso Not Name.EndsWith(".dll", StringComparison.OrdinalIgnoreCase) AndAlso Name <> "PCL-Deepseek-Harness-Launcher.exe.config" Then Throw New Exception("更新包包含不允许替换的文件：" & Name)
+                If Name <> "PCL-Deepseek-Harness-Launcher.exe" AndAlso Not Name.EndsWith(".dll", StringComparison.OrdinalIgnoreCase) AndAlso Name <> "PCL-Deepseek-Harness-Launcher.exe.config" AndAlso
+                   Name <> "PCL-Deepseek-Harness-Launcher.runtimeconfig.json" AndAlso Name <> "PCL-Deepseek-Harness-Launcher.deps.json" Then Throw New Exception("更新包包含不允许替换的文件：" & Name)
                 TotalSize += Entry.Length
                 ' This caps the running total of declared uncompressed sizes at 536870912 bytes
                 ' (512 × 1024 × 1024). It is checked before each entry is extracted.
@@ -164,9 +165,9 @@ Public Module ModLauncherUpdate
                 Files.Add(New JObject From {{"name", Name}, {"sha256", UpdateFileHash(Target)}})
             Next
         End Using
-        ' This throws if the package has no launcher exe, so a package without one fails
-        ' verification.
-        Dim Identity = AssemblyName.GetAssemblyName(Path.Combine(Stage, "PCL-Deepseek-Harness-Launcher.exe"))
+        ' This throws if the package has no launcher assembly (the .dll beside the app host),
+        ' so a package without one fails verification.
+        Dim Identity = AssemblyName.GetAssemblyName(Path.Combine(Stage, "PCL-Deepseek-Harness-Launcher.dll"))
         ' The binary's own version must equal the release tag's version, so the tag and the
         ' package cannot disagree.
         If Identity.Name <> "PCL-Deepseek-Harness-Launcher" OrElse CompareLauncherVersions(Identity.Version, ExpectedVersion) <> 0 Then Throw New Exception("更新包的程序身份或版本与发布信息不一致。")

@@ -155,25 +155,29 @@ Public Class NetworkJobTests
         Settings.Set("LauncherUpdateRepository", "http://127.0.0.1:1/dshl")
         Assert.Equal("", ModLauncherUpdate.FetchLauncherNotesForCurrent())
 
-        ' The package: hash first, then only root-level exe/dll/config entries, then the exe's identity.
+        ' The package, in the build's layout: hash first, then only root-level entries the list allows, then the dll's identity.
         Dim Folder = TestEnv.NewFolder()
+        Dim Built = Path.GetDirectoryName(GetType(ModLauncherUpdate).Assembly.Location)
         Dim MakeZip = Function(Name As String, Entries As String()) As String
                           Dim ZipPath = Path.Combine(Folder, Name)
                           Using Zip = ZipFile.Open(ZipPath, ZipArchiveMode.Create)
                               For Each Entry In Entries
-                                  Zip.CreateEntryFromFile(GetType(ModLauncherUpdate).Assembly.Location, Entry)
+                                  ' The app host is built for this machine, so here it has no ".exe".
+                                  Dim Source = Path.Combine(Built, If(Entry.EndsWith(".exe"), Path.GetFileNameWithoutExtension(Entry), Path.GetFileName(Entry)))
+                                  Zip.CreateEntryFromFile(If(File.Exists(Source), Source, GetType(ModLauncherUpdate).Assembly.Location), Entry)
                               Next
                           End Using
                           Return ZipPath
                       End Function
-        Dim Ok = MakeZip("ok.zip", {"PCL-Deepseek-Harness-Launcher.exe", "a.dll"})
+        Dim Layout = {"PCL-Deepseek-Harness-Launcher.exe", "PCL-Deepseek-Harness-Launcher.dll", "PCL-Deepseek-Harness-Launcher.runtimeconfig.json", "PCL-Deepseek-Harness-Launcher.deps.json"}
+        Dim Ok = MakeZip("ok.zip", Layout)
         Dim Files = ModLauncherUpdate.PrepareLauncherPackage(Ok, Path.Combine(Folder, "s1"), ModLauncherUpdate.UpdateFileHash(Ok).ToUpperInvariant(), GetType(ModLauncherUpdate).Assembly.GetName().Version)
-        Assert.Equal(2, Files.Count)
+        Assert.Equal(Layout, Files.Select(Function(f) CStr(f("name"))))
         Assert.Contains("更新包校验失败", Assert.ThrowsAny(Of Exception)(Function() ModLauncherUpdate.PrepareLauncherPackage(Ok, Path.Combine(Folder, "s2"), New String("0"c, 64), New Version(1, 0))).Message)
         Assert.Contains("身份或版本", Assert.ThrowsAny(Of Exception)(Function() ModLauncherUpdate.PrepareLauncherPackage(Ok, Path.Combine(Folder, "s3"), ModLauncherUpdate.UpdateFileHash(Ok), New Version(9, 9))).Message)
         For Each Bad In {"sub/a.dll", "readme.txt"}
-            Dim BadZip = MakeZip(Guid.NewGuid().ToString("N") & ".zip", {"PCL-Deepseek-Harness-Launcher.exe", Bad})
-            Assert.ThrowsAny(Of Exception)(Function() ModLauncherUpdate.PrepareLauncherPackage(BadZip, Path.Combine(Folder, Guid.NewGuid().ToString("N")), ModLauncherUpdate.UpdateFileHash(BadZip), New Version(1, 0)))
+            Dim BadZip = MakeZip(Guid.NewGuid().ToString("N") & ".zip", Layout.Append(Bad).ToArray())
+            Assert.Contains("更新包包含", Assert.ThrowsAny(Of Exception)(Function() ModLauncherUpdate.PrepareLauncherPackage(BadZip, Path.Combine(Folder, Guid.NewGuid().ToString("N")), ModLauncherUpdate.UpdateFileHash(BadZip), GetType(ModLauncherUpdate).Assembly.GetName().Version)).Message)
         Next
     End Sub
 
