@@ -31,6 +31,7 @@ Class Application
         If Settings.Get(Of Boolean)("UiOrbEnabled", Nothing) Then RunHook("悬浮球", AddressOf OrbRefresh)
         If IsTrayEnabled() Then RunHook("托盘图标", AddressOf TrayShow)
         RunHook("检查启动器更新", Sub() CheckLauncherUpdate(False))
+        RunHook("助手监听与工作流", AddressOf StartCassieAutomation)
         StartMobileOnStartup()
     End Sub
 

@@ -669,7 +669,7 @@ Public Module ModPluginExperience
         Dim BashScript = "printf '__DHSL_PLUGIN_PID__=%s\n' ""$$""; " &
             If(IsDirectPnpmInstall(Arguments),
                "export PATH=$HOME/.local/bin:$HOME/.local/share/pnpm:$PATH; export COREPACK_ENABLE_DOWNLOAD_PROMPT=0; cd """ & DshProfileDirForBashExpr(Target.Profile) & """ && pnpm " & EnsureDirectPnpmRegistry(Arguments),
-               "exec " & ProgramPath & " plugin --profile " & QuoteBashArgument(Target.Profile) & " " & Arguments)
+               "export DSH_HOME=" & DshHomeForProfileBashExpr(Target.Profile) & "; exec " & ProgramPath & " plugin --profile " & QuoteBashArgument(Target.Profile) & " " & Arguments)
         ' setsid puts the script in a new session, so its PID is also its process-group ID, which
         ' the stop script relies on. env sets the marker that the stop script looks for in /proc.
         ' --wait keeps wsl.exe attached until bash exits, so ExitCode is the script's exit code.

@@ -71,7 +71,7 @@ Inherits MyPageRight
                             SetBusy(Busy)
                             Render()
                             ' Val turns a missing or non-numeric setting into 0, which selects the
-                            ' first item (默认模式). A stored "2" selects 全自动.
+                            ' first item (默认模式). A stored "2" selects 只读模式.
                             If Not Busy Then ComboPermission.SelectedIndex = Val(Settings.Get(Of String)("AssistantPermissionMode", Nothing))
                             ' This must come after Render, because Render clears the panel and
                             ' drops the status line.

@@ -151,8 +151,10 @@ Public Class PageAssistantMobile
     Private Function FrpInputs() As FrpOptions
         Dim d As New FrpOptions With {
             .Server = BoxFrpServer.Text.Trim, .PublicHost = BoxFrpPublic.Text.Trim,
-            .User = BoxFrpUser.Text.Trim, .KeyFile = BoxFrpKey.Text.Trim
+            .KeyFile = BoxFrpKey.Text.Trim
         }
+        ' A blank user box keeps the default user.
+        If BoxFrpUser.Text.Trim <> "" Then d.User = BoxFrpUser.Text.Trim
         ' An empty public host falls back to the server address.
         If d.PublicHost = "" Then d.PublicHost = d.Server
         ' OrElse stops at the first port that fails to parse, and all three failures give the same

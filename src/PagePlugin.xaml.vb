@@ -16,9 +16,13 @@ Public Class PagePlugin
 
     Private InitializedPage As Boolean
     Private Sub LoadedPage() Handles Me.Loaded
-        If InitializedPage Then Exit Sub
-        InitializedPage = True
+        ' Another version may have been picked since the page was last shown: show its environment.
         ModPluginExperience.FillPluginTargets(ComboDistro, ComboProfile)
+        If InitializedPage Then
+            InstalledLoader.Start(Nothing, True)
+            Exit Sub
+        End If
+        InitializedPage = True
         PageLoaderInit(LoadInstalled, PanInstalledLoad, PanInstalled, Nothing, InstalledLoader, AddressOf InstalledFinished)
         MakeSearchRequest(True)
         PageLoaderInit(LoadSearch, PanSearchLoad, PanSearch, Nothing, SearchLoader, AddressOf SearchFinished)
