@@ -48,7 +48,7 @@ Public Module ModModpack
 
     ''' <summary>Kept apart so that code running without WPF never compiles a reference to the pages.</summary>
     <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
-    Private Sub RefreshVersionPages()
+    Friend Sub RefreshVersionPages()
         FrmDshSelectRight?.UpdateWsl()
         FrmLaunchLeft?.RefreshButtonsUI()
     End Sub

@@ -42,6 +42,11 @@ Friend Module ModTray
         End Try
     End Sub
 
+    '''隐藏托盘图标（取消勾选托盘设置时）
+    Public Sub TrayHide()
+        If TrayIcon IsNot Nothing Then TrayIcon.Visible = False
+    End Sub
+
     '''获取托盘图标
     Private Function GetTrayIcon() As Drawing.Icon
         Try

@@ -10,6 +10,14 @@ Public Class PageAboutDshl
         e.Handled = True
     End Sub
 
+    Private Sub PageAboutDshl_Loaded() Handles Me.Loaded
+        RefreshSettings(Me)
+    End Sub
+
+    Private Sub BtnCheckUpdate_Click() Handles BtnCheckUpdate.Click
+        CheckLauncherUpdate(True)
+    End Sub
+
     Private Sub BtnExportDiag_Click(sender As Object, e As EventArgs) Handles BtnExportDiag.Click
         Dim Paths = Dialogs.SelectFolder("选择诊断包的保存位置", False, Nothing)
         If Paths Is Nothing OrElse Paths.Count = 0 Then Exit Sub

@@ -20,6 +20,7 @@ Public Class PageSetupLaunch
         ' Runs outside the guard. The selection handler still returns, because its target equals
         ' the stored mode.
         RefreshDshHomeCombo()
+        RefreshRuntimeModeCombo()
         RefreshVersionInstallRoot()
         ' A Static local in an instance method lives once per page instance. Loaded fires each
         ' time the page is shown, and this keeps a single one-second timer. The timer is never
@@ -141,6 +142,21 @@ Public Class PageSetupLaunch
                 RunInUi(Sub() Hint($"数据目录迁移失败：{ex.Message}", HintType.Red))
             End Try
         End Sub, "DSH Home Migrate")
+    End Sub
+
+    ''' <summary>运行方式存储的是 "wsl" / "windows"，不是选项序号，因此不经 SettingService 绑定。</summary>
+    Private Sub RefreshRuntimeModeCombo()
+        Dim TargetIndex = If(IsWinRuntimeMode(), 1, 0)
+        If ComboRuntimeMode.SelectedIndex <> TargetIndex Then ComboRuntimeMode.SelectedIndex = TargetIndex
+    End Sub
+
+    Private Sub ComboRuntimeMode_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles ComboRuntimeMode.SelectionChanged
+        If AniControlEnabled Then Return
+        Dim Item = TryCast(ComboRuntimeMode.SelectedItem, MyComboBoxItem)
+        If Item Is Nothing OrElse (Item.Tag.ToString() = "windows") = IsWinRuntimeMode() Then Return
+        Settings.Set("HarnessRuntimeMode", Item.Tag.ToString())
+        InvalidateDshEntries()
+        RefreshVersionPages()
     End Sub
 
     Public Sub Reset()

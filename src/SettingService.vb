@@ -16,11 +16,21 @@ Public Module SettingService
         {"CheckOrb", "UiOrbEnabled"},
         {"CheckMobile", "MobileServerEnabled"},
         {"CheckFrpAuto", "FrpAutoConnect"},
-        {"ComboPermission", "AssistantPermissionMode"}}
+        {"ComboPermission", "AssistantPermissionMode"},
+        {"ComboDshNpmRegistry", "DshNpmRegistry"},
+        {"ComboGithubAccel", "HarnessGithubAccel"},
+        {"TextGithubAccelCustom", "HarnessGithubAccelCustom"},
+        {"ComboDshOpenMode", "DshOpenMode"},
+        {"CheckTrayIcon", "UiTrayIcon"},
+        {"ComboCustomType", "UiCustomType"},
+        {"TextCustomNet", "UiCustomNet"},
+        {"TextUpdateRepository", "LauncherUpdateRepository"}}
 
     ''' <summary>设置项写入后需要刷新的界面。</summary>
     Private ReadOnly AfterStore As New Dictionary(Of String, Action) From {
-        {"LaunchRamType", Sub() PageSetupLaunch.UpdateRamType()}}
+        {"LaunchRamType", Sub() PageSetupLaunch.UpdateRamType()},
+        {"UiTrayIcon", Sub() If IsTrayEnabled() Then TrayShow() Else TrayHide()},
+        {"UiCustomType", Sub() FrmLaunchRight?.ForceRefresh()}}
 
     Private Function PagePrefix(Page As FrameworkElement) As String
         If TypeOf Page Is PageSetupLaunch Then Return "Launch"
