@@ -1,5 +1,3 @@
-Imports System.Formats.Tar
-Imports System.IO.Compression
 Imports System.Net.WebSockets
 Imports Newtonsoft.Json.Linq
 
@@ -60,26 +58,64 @@ Public Class LauncherLinkTests
         End Using
     End Function
 
+    ''' <summary>Reads the launcher's messages, answering its requests with Answer and its pings, until Done takes one.</summary>
+    Private Shared Async Function ServeUntilAsync(Socket As ClientWebSocket, Answer As Func(Of JObject, JToken), Done As Func(Of JObject, Boolean)) As Task(Of JObject)
+        Do
+            Dim Message = Await ReceiveAsync(Socket)
+            If CStr(Message("type")) = "request" Then
+                Await SendAsync(Socket, New JObject From {{"v", 1}, {"type", "response"}, {"id", Message("id")}, {"ok", True}, {"result", Answer(Message)}})
+            ElseIf CStr(Message("type")) = "ping" Then
+                Await SendAsync(Socket, New JObject From {{"v", 1}, {"type", "pong"}, {"id", Message("id")}})
+            End If
+            If Done(Message) Then Return Message
+        Loop
+    End Function
+
     <Fact>
-    Public Async Function EmbeddedLinkPluginCompletesHello() As Task
-        ' The plugin package the launcher installs into dsh instances, unpacked from the program.
-        Dim Folder = TestEnv.NewFolder()
-        Using Resource = GetType(ModLauncherLink).Assembly.GetManifestResourceStream("DSHL.LauncherLink.tgz"), Gzip As New GZipStream(Resource, CompressionMode.Decompress)
-            TarFile.ExtractToDirectory(Gzip, Folder, True)
-        End Using
-        Dim Info As New ProcessStartInfo("node", Path.Combine(Folder, "package", "index.js")) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        Dim Id = ModLauncherLink.ConfigureLauncherLink(Info, "test|plugin|" & Guid.NewGuid().ToString(), "plugin", "profile")
-        Using Node = Process.Start(Info)
+    Public Async Function CompletedTurnOfARunningSessionGivesOneNotice() As Task
+        Dim Info As New ProcessStartInfo()
+        Dim Id = ModLauncherLink.ConfigureLauncherLink(Info, "test|notice|" & Guid.NewGuid().ToString(), "label", "profile")
+        Dim Inline = Function(Value As JToken) New JObject From {{"kind", "inline"}, {"value", Value}}
+        ' The instance lists one running session and takes the launcher's subscription to it.
+        Dim Answer = Function(Request As JObject) As JToken
+                         Select Case CStr(Request("method"))
+                             Case "session.list"
+                                 Return Inline(New JObject From {{"items", New JArray(New JObject From {{"sessionId", "s1"}, {"running", True},
+                                     {"updatedAt", DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()}, {"projections", JObject.Parse("{""values"":{""title"":""任务甲""}}")}})}})
+                             Case "session.subscribe"
+                                 Return New JObject From {{"opening", Inline(JObject.Parse("{""header"":{""isSeeded"":true},""records"":[]}"))}}
+                             Case Else
+                                 Return New JObject
+                         End Select
+                     End Function
+        Using Socket = Await ConnectAsync(Info.EnvironmentVariables("DSH_LAUNCHER_URL"), Info.EnvironmentVariables("DSH_LAUNCHER_TOKEN"))
+            Await SendAsync(Socket, New JObject From {{"v", 1}, {"type", "hello"}, {"connectionId", "c1"},
+                {"instance", New JObject From {{"instanceId", Id}, {"label", "实例甲"}, {"methods", New JArray("session.list", "session.subscribe", "session.unsubscribe")}}}})
+            Assert.Equal("welcome", CStr((Await ReceiveAsync(Socket))("type")))
+            ModTaskNotifications.ClearTaskNotifications()
+            ModTaskNotifications.StartTaskNotifications()
             Try
-                Dim Deadline = Date.UtcNow.AddSeconds(15)
-                While Not ModLauncherLink.ConnectedLauncherInstances().Contains(Id) AndAlso Date.UtcNow < Deadline
-                    Await Task.Delay(100)
-                End While
-                Assert.Contains(Id, ModLauncherLink.ConnectedLauncherInstances())
-                Dim Pong = Await ModLauncherLink.RequestLauncherInstanceAsync(Id, "ping")
-                Assert.True(CBool(Pong("ok")))
+                Dim Subscribe = Await ServeUntilAsync(Socket, Answer, Function(m) CStr(m("method")) = "session.subscribe")
+                Dim TurnEnd As New JObject From {{"v", 1}, {"type", "event"}, {"instanceId", Id}, {"connectionId", "c1"}, {"event", "session.follow"},
+                    {"data", New JObject From {{"subscriptionId", Subscribe.SelectToken("params.subscriptionId")}, {"frame", Inline(New JObject From {{"event", New JObject From {
+                        {"type", "turn/end"}, {"seq", 7}, {"time", DateTimeOffset.UtcNow.ToUnixTimeMilliseconds()}, {"data", JObject.Parse("{""reason"":{""kind"":""completed""}}")}}}})}}}}
+                ' The launcher handles an instance's messages in order, so the pong to a later ping means the event was handled.
+                Dim Deliver = Async Function() As Task
+                                  Await SendAsync(Socket, TurnEnd)
+                                  Dim Mark = Guid.NewGuid().ToString("N")
+                                  Await SendAsync(Socket, New JObject From {{"v", 1}, {"type", "ping"}, {"id", Mark}})
+                                  Await ServeUntilAsync(Socket, Answer, Function(m) CStr(m("type")) = "pong" AndAlso CStr(m("id")) = Mark)
+                              End Function
+
+                Await Deliver()
+                Dim Notice = Assert.Single(ModTaskNotifications.TaskNotificationSnapshot())
+                Assert.Equal({Id, "s1", "任务甲", "实例甲"}, {CStr(Notice("instanceId")), CStr(Notice("sessionId")), CStr(Notice("title")), CStr(Notice("label"))})
+                ' The same turn again (same seq) gives no second notice.
+                Await Deliver()
+                Assert.Single(ModTaskNotifications.TaskNotificationSnapshot())
             Finally
-                Node.Kill()
+                ModTaskNotifications.StopTaskNotifications()
+                ModTaskNotifications.ClearTaskNotifications()
             End Try
         End Using
     End Function
