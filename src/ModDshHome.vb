@@ -309,7 +309,7 @@ Public Module ModDshHome
                 ' whole migration in MigrateDshHomes and leaves the profiles already moved where
                 ' they are.
                 IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(target))
-                CopyDshCredentials(h, IO.Path.GetDirectoryName(target))
+                CopyDshCredentials(h, IO.Path.Combine(PackRoot, name))
                 IO.Directory.Move(dir, target)
                 Log($"[DSH_HOME] 整合包 {name} 已迁移到独立 home：{target}")
             Next

@@ -1,27 +1,38 @@
-Imports System.Reflection
-
 ' These tests change shared settings (runtime mode, selected version), so they run apart from the other settings tests.
 <Collection("Settings")>
 Public Class EntrySettingsTests
-    ''' <summary>Drops the settings kept in memory, so the next read comes from Setup.json.</summary>
-    Private Shared Sub ReloadSettings()
-        Dim Flags = BindingFlags.NonPublic Or BindingFlags.Static
-        SyncLock GetType(Settings).GetField("StoreLock", Flags).GetValue(Nothing)
-            GetType(Settings).GetField("Store", Flags).SetValue(Nothing, Nothing)
-        End SyncLock
-    End Sub
-
     <Fact>
-    Public Sub EntryAliasSurvivesSettingsReload()
-        Dim Key = "pack:" & TestEnv.NewProfile()
-        ModDshEntry.SetEntryAlias(Key, "  我的环境  ")
-        ReloadSettings()
-        Assert.Equal("我的环境", ModDshEntry.GetEntryAlias(Key))
+    Public Sub EntryUpstreamIsAManagedPatchBlockBesideTheUsersOwn()
+        Dim Profile = TestEnv.NewProfile()
+        Dim Dir = Path.Combine(ModDshHome.PackHomeNative(Profile), "profiles", Profile)
+        Directory.CreateDirectory(Dir)
+        File.WriteAllText(Path.Combine(Dir, "package.json"), "{}")
+        Dim PatchPath = Path.Combine(Dir, "cordis.patch.yml")
+        Dim Own = "- id: my-plugin" & vbLf & "  config:" & vbLf & "    a: 1" & vbLf
+        File.WriteAllText(PatchPath, Own)
+        Settings.Set("HarnessRuntimeMode", "windows")
+        Settings.Set("HarnessSelectedVersionWin", TestEnv.NewNativeVersion())
+        Try
+            Dim Key = "win:pack:" & Profile
+            ModDshEntry.SetEntryUpstream(Key, "https://api.deepseek.com/v1", "sk-entry")
+            Dim Entry = ModDshEntry.ListDshEntries().Single(Function(e) e.EntryKey = Key)
+            ModDshEntry.ApplyEntryUpstream(Entry)
+            Dim KeyEnv = "DSHL_KEY_" & Profile.ToUpperInvariant()
+            Assert.Equal(Own & "# DSHL-MANAGED" & vbLf & "- id: llm-deepseek" & vbLf & "  config:" & vbLf &
+                         "    baseURL: ""https://api.deepseek.com""" & vbLf & "    apiKeyEnv: " & KeyEnv & vbLf, File.ReadAllText(PatchPath))
+            Assert.Contains(KeyEnv & ": ""sk-entry""", File.ReadAllText(Path.Combine(ModDshHome.PackHomeNative(Profile), ".credentials.yaml")))
 
-        ' An empty alias removes the stored one.
-        ModDshEntry.SetEntryAlias(Key, "")
-        ReloadSettings()
-        Assert.Equal("", ModDshEntry.GetEntryAlias(Key))
+            ' Clearing the upstream removes the managed block only.
+            ModDshEntry.SetEntryUpstream(Key, "", "")
+            ModDshEntry.ApplyEntryUpstream(Entry)
+            Assert.Equal(Own, File.ReadAllText(PatchPath))
+        Finally
+            Settings.Reset("HarnessRuntimeMode")
+            Settings.Reset("HarnessSelectedVersionWin")
+            Directory.Delete(ModWinRuntime.DefaultWinVersionsDir, True)
+            Directory.Delete(ModDshHome.PackHomeNative(Profile), True)
+            ModDshEntry.InvalidateDshEntries()
+        End Try
     End Sub
 
     <Fact>

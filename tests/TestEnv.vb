@@ -13,4 +13,20 @@ Public Module TestEnv
     Public Function NewProfile() As String
         Return "t" & Guid.NewGuid().ToString("N").Substring(0, 10)
     End Function
+
+    ''' <summary>Installs a native dsh version whose upstream plugin is llm-deepseek and returns its name.
+    ''' Remove it with Directory.Delete(ModWinRuntime.DefaultWinVersionsDir, True).</summary>
+    Public Function NewNativeVersion() As String
+        Dim Name = "9.9." & NewProfile()
+        Dim Prefix = ModWinRuntime.WinVersionDir(Name)
+        Dim LibDir = Path.Combine(Prefix, "node_modules", "@deepseek-ai", "dsh-llm-deepseek", "lib")
+        Directory.CreateDirectory(LibDir)
+        File.WriteAllText(Path.Combine(LibDir, "index.js"), "fetch(baseURL + '/chat/completions')")
+        ' The version list finds dsh.cmd through Path.Combine, the lookup appends it to the "\"-ended
+        ' prefix: one file on Windows, two on Linux.
+        File.WriteAllText(Prefix & "dsh.cmd", "")
+        Directory.CreateDirectory(Path.Combine(ModWinRuntime.DefaultWinVersionsDir, Name))
+        File.WriteAllText(Path.Combine(ModWinRuntime.DefaultWinVersionsDir, Name, "dsh.cmd"), "")
+        Return Name
+    End Function
 End Module
