@@ -13,6 +13,7 @@ Module ModCassie
     Private Messages As New List(Of JObject)
     Private ReadOnly Reports As New Queue(Of String)
     Private Loaded As Boolean
+    Private ListenerBusy As Boolean
     Private StorageRoot As String
     Private Cancellation As CancellationTokenSource
     Public Property CassieBusy As Boolean
@@ -295,7 +296,7 @@ Module ModCassie
         If String.IsNullOrWhiteSpace(Prompt) Then Return
         ' The length limit is checked before trimming.
         If Prompt.Length > 64000 Then Throw New ArgumentException("消息过长，请分段发送。")
-        If CassieBusy Then
+        If CassieBusy AndAlso Not ListenerBusy Then
             SyncLock DataGate
                 ' At most 8 messages wait. They are either merged mid-turn by DrainSteering or run
                 ' below as separate turns.
@@ -374,8 +375,8 @@ Module ModCassie
                     Messages = History.Select(Function(M) CType(M.DeepClone(), JObject)).ToList()
                 End SyncLock
             End If
-            SaveChat()
             CassieBusy = False
+            SaveChat()
             Cancellation.Dispose()
             Cancellation = Nothing
             ChatGate.Release()
@@ -391,6 +392,7 @@ Module ModCassie
         If Not Await ChatGate.WaitAsync(30000) Then Throw New InvalidOperationException("启动鱼忙碌超过30秒，本次自动分析未执行。")
         Cancellation = New CancellationTokenSource()
         Dim Token = Cancellation.Token
+        ListenerBusy = True
         CassieBusy = True
         CassieStatus = "启动鱼正在分析监听事件……"
         PublishCassie()
@@ -412,13 +414,18 @@ Module ModCassie
                 Messages.Add(New JObject From {{"role", "user"}, {"content", "【自动监听】" & Prompt}})
                 Messages.Add(New JObject From {{"role", "assistant"}, {"content", Text}})
             End SyncLock
+            CassieBusy = False
+            CassieStatus = ""
             SaveChat()
             Return Text
+        Catch
+            CassieStatus = ""
+            Throw
         Finally
             Cancellation.Dispose()
             Cancellation = Nothing
             CassieBusy = False
-            CassieStatus = ""
+            ListenerBusy = False
             ChatGate.Release()
             PublishCassie()
         End Try
