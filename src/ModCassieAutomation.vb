@@ -170,7 +170,9 @@ Friend Module ModCassieAutomation
             Dim flow = Workflows.OfType(Of JObject).FirstOrDefault(Function(f) CStr(f("id")) = Id)
             If flow Is Nothing Then Throw New ArgumentException("找不到工作流。")
             Select Case Action
-                Case "pause" : flow("state") = "paused"
+                Case "pause"
+                    If CStr(flow("state")) = "completed" OrElse CStr(flow("state")) = "cancelled" Then Throw New InvalidOperationException("此工作流已经结束，不能暂停。")
+                    flow("state") = "paused"
                 Case "resume"
                     If CStr(flow("state")) = "completed" OrElse CStr(flow("state")) = "cancelled" Then Throw New InvalidOperationException("此工作流已经结束，不能恢复。")
                     ' Nothing here resets failed or unknown tasks. Such a flow stays paused until
@@ -443,7 +445,11 @@ Friend Module ModCassieAutomation
                     If dependencies.Any(Function(d) CStr(d("state")) <> "completed") Then Continue For
                     ' At most one dispatching or accepted task may target a given session across
                     ' all workflows.
-                    If Workflows.OfType(Of JObject).SelectMany(Function(f) CType(f("tasks"), JArray).OfType(Of JObject)).Any(Function(t) t IsNot task AndAlso {"dispatching", "accepted"}.Contains(CStr(t("state"))) AndAlso CStr(t("instanceId")) = instance AndAlso CStr(t("sessionId")) = sessionId) Then Continue For
+                    Dim sessionBusy As Boolean
+                    SyncLock Gate
+                        sessionBusy = Workflows.OfType(Of JObject).SelectMany(Function(f) CType(f("tasks"), JArray).OfType(Of JObject)).Any(Function(t) t IsNot task AndAlso {"dispatching", "accepted"}.Contains(CStr(t("state"))) AndAlso CStr(t("instanceId")) = instance AndAlso CStr(t("sessionId")) = sessionId)
+                    End SyncLock
+                    If sessionBusy Then Continue For
                     Dim snapshot = Await CassieInstanceRequest(instance, "session.get", New JObject From {{"sessionId", sessionId}})
                     If CBool(snapshot("running")) Then
                         SyncLock Gate : task("result") = "目标会话忙碌，等待空闲" : End SyncLock
