@@ -337,9 +337,10 @@ Public Module ModDistribution
                         End If
                         If ep = "" OrElse ep = "." OrElse ep = ".." Then Continue For
                         Dim DestPath = Path.GetFullPath(Path.Combine(TargetDir, ep.Replace("/"c, Path.DirectorySeparatorChar)))
-                        ' The resolved path must stay inside the library root. An entry that
-                        ' escapes it through ".." or a rooted path aborts the task.
-                        If Not DestPath.StartsWith(LibraryRoot, StringComparison.OrdinalIgnoreCase) Then
+                        ' The resolved path must stay inside the target environment folder. An entry
+                        ' that escapes it through ".." or a rooted path aborts the task.
+                        Dim TargetRoot = Path.GetFullPath(TargetDir).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+                        If Not DestPath.StartsWith(TargetRoot, StringComparison.OrdinalIgnoreCase) Then
                             Throw New Exception("整合包包含越界路径，已拒绝：" & entry.FullName)
                         End If
                         Directory.CreateDirectory(Path.GetDirectoryName(DestPath))
