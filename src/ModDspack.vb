@@ -452,8 +452,11 @@ Public Module ModDspack
                                                                          Actual = BitConverter.ToString(Sha.ComputeHash(File.ReadAllBytes(VendorFile))).Replace("-", "").ToLowerInvariant()
                                                                      End Using
                                                                      If Actual <> ExpectedHash.ToLowerInvariant() Then Throw New Exception($"vendor/{VFile} 的 sha256 校验不符（期望 {ExpectedHash}，实际 {Actual}），整合包可能已损坏。")
+                                                                     If P.Key.Split("/"c, "\"c).Any(Function(S) S = "" OrElse S = "." OrElse S = "..") Then Throw New Exception($"vendor 依赖名 {P.Key} 含非法路径段。")
                                                                      If IsNativeImport Then
                                                                          Dim PkgTarget = Path.Combine(ModDshHome.DshProfileDirForNative(Profile), "node_modules", P.Key.Replace("/"c, Path.DirectorySeparatorChar))
+                                                                         Dim ModulesRoot = Path.GetFullPath(Path.Combine(ModDshHome.DshProfileDirForNative(Profile), "node_modules"))
+                                                                         If Not Path.GetFullPath(PkgTarget).StartsWith(ModulesRoot.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then Throw New Exception($"vendor 依赖名 {P.Key} 指向 node_modules 之外。")
                                                                          Directory.CreateDirectory(PkgTarget)
                                                                          Dim NodeInfo = ModWinRuntime.FindWinNode()
                                                                          Dim DshInfo = ModWinRuntime.FindWinDsh()
@@ -631,7 +634,7 @@ Public Module ModDspack
             Return If(ModWinRuntime.WinDshVersionMatches(ModWinRuntime.GetWinDshInstalledVersion(""), NeedV), "", Nothing)
         End If
         For Each v In Distro.InstalledDshVersions
-            If v.TrimStart("v"c) = NeedV OrElse v.TrimStart("v"c).Contains(NeedV) Then Return v
+            If v.TrimStart("v"c) = NeedV Then Return v
             Dim entryBase = ModDshEntry.GetEntryBaseVer("ver:" & v)
             If entryBase <> "" AndAlso entryBase.TrimStart("v"c) = NeedV Then Return v
         Next
@@ -719,7 +722,7 @@ Public Module ModDspack
             Dim lines = String.Join(vbLf, JTokenToYamlLines(sect.Value, "  "))
             Dim block = sect.Name & ":" & If(lines = "", "", vbLf & lines) & vbLf
             Dim Encoded = Convert.ToBase64String(New UTF8Encoding(False).GetBytes(block))
-            cmds.Add($"if ! grep -q '^{Regex.Escape(sect.Name)}:' {yamlFile} 2>/dev/null; then printf '%s' {QuoteShell(Encoded)} | base64 -d >> {yamlFile}; fi")
+            cmds.Add($"if ! grep -q {QuoteShell("^" & Regex.Escape(sect.Name) & ":")} {yamlFile} 2>/dev/null; then printf '%s' {QuoteShell(Encoded)} | base64 -d >> {yamlFile}; fi")
         Next
         Return String.Join(" && ", cmds)
     End Function
