@@ -237,7 +237,7 @@ Public Module ModFrp
         ' scp takes the port as -P and ssh as -p. BatchMode makes a missing key fail rather than
         ' wait for a password prompt, and GlobalKnownHostsFile=NUL keeps system-wide entries out.
         Dim Args As New List(Of String) From {If(Scp, "-P", "-p"), CStr(Value.SshPort), "-o", "BatchMode=yes", "-o", "ConnectTimeout=10",
-            "-o", "StrictHostKeyChecking=yes", "-o", "UserKnownHostsFile=" & IO.Path.Combine(FrpRoot, "known-hosts"),
+            "-o", "StrictHostKeyChecking=yes", "-o", "UserKnownHostsFile=""" & IO.Path.Combine(FrpRoot, "known-hosts") & """",
             "-o", "GlobalKnownHostsFile=NUL"}
         If Not String.IsNullOrWhiteSpace(Value.KeyFile) Then Args.AddRange({"-i", Value.KeyFile, "-o", "IdentitiesOnly=yes"})
         Return Args
