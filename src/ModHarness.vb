@@ -250,8 +250,9 @@ Public Module ModHarness
                     State = HarnessState.Canceled
                 ElseIf State <> HarnessState.Canceled Then
                     ' This must be read before the next line overwrites State. A boot crash means
-                    ' the process exited while still Loading.
-                    _WasBootCrash = (State = HarnessState.Loading)
+                    ' the process exited while still Loading, or after a startup error marker
+                    ' turned Loading into Crashed.
+                    _WasBootCrash = (State = HarnessState.Loading OrElse State = HarnessState.Crashed)
                     State = If(GameProcess.ExitCode = 0, HarnessState.Ended, HarnessState.Crashed)
                     '实例结束后停止本次实例所属整合包服务。
                     Try
@@ -901,6 +902,14 @@ Public Module ModHarness
     '保留已分配的端口；若已被占用或尚未分配，则顺延到空闲端口并记录
     Public Function ResolveEntryPort(EntryKey As String) As Integer
         Dim Existing = GetEntryPort(EntryKey)
+        If Existing > 0 Then
+            SyncLock HarnessWatcherList
+                If HarnessWatcherList.Any(Function(w) (w.State = HarnessState.Loading OrElse w.State = HarnessState.Running) AndAlso
+                                              w.Options.Port = Existing AndAlso
+                                              Not String.IsNullOrWhiteSpace(w.Options.SessionEntryKey) AndAlso
+                                              NormalizeEntryKey(w.Options.SessionEntryKey) = NormalizeEntryKey(EntryKey)) Then Return Existing
+            End SyncLock
+        End If
         Dim Port = FindFreePort(If(Existing > 0, Existing, BaseHarnessPort()))
         ' Existing is 0 when nothing was stored, so a first resolution always records its port.
         If Port <> Existing Then
@@ -2021,7 +2030,7 @@ Public Module ModHarness
 
     Public Function BuildHarnessWslArguments(Options As HarnessLaunchOptions) As String
         '整合包服务端口表随启动环境传入
-        Dim ServicePorts = ModPackService.ServicePortsJsonForEntry(CurrentEntry())
+        Dim ServicePorts = ModPackService.ServicePortsJsonForEntry(If(Options.RestartEntry, CurrentEntry()))
         ' Inside single quotes each ' becomes '\''.
         Dim EnvironmentSnippet = If(ServicePorts = "", "", "export DSHL_SERVICE_PORTS='" & ServicePorts.Replace("'", "'\''") & "'; ")
         Dim ProfileArgument = QuoteBashArgument(Options.Profile)
