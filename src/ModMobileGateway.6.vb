@@ -143,7 +143,7 @@ Partial Public Module ModMobileGateway
                 If h.TryGetValue("Authorization", token) AndAlso token.StartsWith("Bearer ", StringComparison.Ordinal) AndAlso token.Length < 512 Then
                     Dim th = HashToken(token.Substring(7))
                     SyncLock Gate
-                        If Not Stopped AndAlso Epoch = Generation Then authDevice = Devices.FirstOrDefault(Function(d) ConstantEquals(d.TokenHash, th))
+                        If Not Stopped AndAlso Epoch = Generation Then authDevice = Devices.FirstOrDefault(Function(d) ConstantEquals(d.TokenHash, th) AndAlso d.ExpiresUtc > DateTime.UtcNow)
                     End SyncLock
                 End If
                 If authDevice Is Nothing Then
