@@ -97,7 +97,7 @@ Partial Public Module ModMobileGateway
                     If method = "content.read" Then
                         If params("length") Is Nothing Then params("length") = 49152
                         If params("offset") Is Nothing Then params("offset") = 0
-                        If params("offset") IsNot Nothing AndAlso params("offset").Type <> JTokenType.Integer OrElse CLng(params("offset")) < 0 OrElse
+                        If params("offset") IsNot Nothing AndAlso (params("offset").Type <> JTokenType.Integer OrElse CLng(params("offset")) < 0) OrElse
                            params("length") IsNot Nothing AndAlso params("length").Type <> JTokenType.Integer Then Session.Wire.Send(Failure(id, "INVALID_PARAMS")) : Return
                         Dim length As Long = CLng(params("length"))
                         ' The length must be from 1 to 49152; 49152 is also the default when
@@ -140,7 +140,7 @@ Partial Public Module ModMobileGateway
                     End If
                     If method = "session.search" AndAlso IsIdentifier(result.SelectToken("result.nextCursor")) Then
                         Dim cursor As String = CStr(result.SelectToken("result.nextCursor")), searchId As String = CStr(result.SelectToken("result.searchId"))
-                        If Not IsIdentifier(result.SelectToken("result.searchId")) OrElse result.SelectToken("result.cursorExpiresAt")?.Type <> JTokenType.Integer Then Session.Wire.Send(Failure(id, "SEARCH_PROVIDER_INVALID")) : Return
+                        If Not IsIdentifier(result.SelectToken("result.searchId")) OrElse result.SelectToken("result.cursorExpiresAt")?.Type <> JTokenType.Integer Then ReleaseResource(instance, "session.search.cancel", "cursor", cursor) : Session.Wire.Send(Failure(id, "SEARCH_PROVIDER_INVALID")) : Return
                         ' The limit is checked again because other requests may have added cursors
                         ' during the await.
                         If Not Session.SearchCursors.ContainsKey(ResourceKey(instance, cursor)) AndAlso Session.SearchCursors.Count >= 64 Then ReleaseResource(instance, "session.search.cancel", "cursor", cursor) : Session.Wire.Send(Failure(id, "BUSY")) : Return
@@ -150,7 +150,7 @@ Partial Public Module ModMobileGateway
                     If method = "session.search.cancel" Then
                         Dim current As OwnedSearchCursor = Nothing
                         If Session.SearchCursors.TryGetValue(ResourceKey(instance, CStr(params("cursor"))), current) Then
-                            For Each key As String In Session.SearchCursors.Where(Function(p) ReferenceEquals(p.Value, current)).Select(Function(p) p.Key).ToArray() : Session.SearchCursors.Remove(key) : Next
+                            For Each key As String In Session.SearchCursors.Where(Function(p) ReferenceEquals(p.Value, current) OrElse (p.Value.SearchId = current.SearchId AndAlso p.Key.Split(ChrW(0))(0) = instance)).Select(Function(p) p.Key).ToArray() : Session.SearchCursors.Remove(key) : Next
                         End If
                     End If
                     ' The download was released while this read was out, so the data is withheld.
@@ -166,6 +166,7 @@ Partial Public Module ModMobileGateway
                         ' The upload was aborted while the commit was out.
                         If Not Session.Uploads.TryGetValue(ResourceKey(instance, CStr(params("uploadId"))), uploadSessionId) Then Session.Wire.Send(Failure(id, "UPLOAD_NOT_OWNED")) : Return
                         Session.Receipts(ResourceKey(instance, CStr(result.SelectToken("result.receiptId")))) = New OwnedReceipt With {.SessionId = uploadSessionId, .ExpiresUtc = DateTime.UtcNow.AddMinutes(5)}
+                        Session.Uploads.Remove(ResourceKey(instance, CStr(params("uploadId"))))
                     End If
                     RegisterContents(Session, instance, result("result")) : If method = "content.release" Then Session.Contents.Remove(ResourceKey(instance, CStr(params("contentId"))))
                 End If
