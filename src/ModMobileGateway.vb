@@ -250,11 +250,6 @@ Partial Public Module ModMobileGateway
     Private Function BuildMobilePairing(PublicUrl As String) As String
         SyncLock Gate
             If Listener Is Nothing Then Throw New InvalidOperationException("请先开启手机连接。")
-            ' A new pairing replaces any earlier token, so only one link is live at a time. It
-            ' lasts 2 minutes and its attempt count starts again at zero.
-            PairToken = RandomSecret()
-            PairExpiry = Date.UtcNow.AddMinutes(2)
-            PairAttempts = 0
             Dim Address = LanAddresses().FirstOrDefault()
             Dim BaseUrl As String
             If PublicUrl IsNot Nothing Then
@@ -269,6 +264,11 @@ Partial Public Module ModMobileGateway
                 End If
                 BaseUrl = "https://" & Address & ":" & CStr(CType(Listener.LocalEndpoint, IPEndPoint).Port)
             End If
+            ' A new pairing replaces any earlier token, so only one link is live at a time. It
+            ' lasts 2 minutes and its attempt count starts again at zero.
+            PairToken = RandomSecret()
+            PairExpiry = Date.UtcNow.AddMinutes(2)
+            PairAttempts = 0
             Dim Payload As New JObject From {{"v", 1}, {"url", BaseUrl}, {"fingerprint", Fingerprint()}, {"pairingToken", PairToken}, {"expiresUtc", PairExpiry.ToString("O")}}
             Return "dshl://pair?data=" & Uri.EscapeDataString(Payload.ToString(Formatting.None))
         End SyncLock
