@@ -85,16 +85,17 @@ Public Module ModNetExternal
     Public Function StartCacheGrowthTracker(ByVal UseWindowsRuntime As Boolean, ByVal WslDistroName As String) As Action
         Dim CachePaths As List(Of String) = If(UseWindowsRuntime, WindowsCachePaths(), WslCachePaths(WslDistroName))
         Dim Stopped As Boolean = False
+        Dim LastSnapshot As (Bytes As Long, Files As Integer)
+        Try
+            ' This baseline keeps files already in the cache
+            ' from counting as downloads. If it fails, no
+            ' thread starts and nothing is reported.
+            LastSnapshot = SampleCache(CachePaths)
+        Catch ex As Exception
+            Return Sub()
+                   End Sub
+        End Try
         Dim SamplerThread As New Threading.Thread(Sub()
-                                                      Dim LastSnapshot As (Bytes As Long, Files As Integer)
-                                                      Try
-                                                          ' This baseline keeps files already in the cache
-                                                          ' from counting as downloads. If it fails, the
-                                                          ' thread ends and nothing is reported.
-                                                          LastSnapshot = SampleCache(CachePaths)
-                                                      Catch ex As Exception
-                                                          Return
-                                                      End Try
                                                       While Not Stopped
                                                           Threading.Thread.Sleep(SampleIntervalMs)
                                                           ' Checked again after sleeping, so a stopped tracker
