@@ -423,6 +423,7 @@ Module ModOrbAgent
             ' Clamped to 40..80. For example, an unset value of 0 becomes 40 and 120 becomes 80.
             StartInfo.EnvironmentVariables("DSHL_ORB_SIZE") =
                 CStr(Math.Max(40, Math.Min(80, Settings.Get(Of Integer)("UiOrbSize", Nothing))))
+            KillOwnedHelper()
             Helper = Process.Start(StartInfo)
             ' Both redirected streams are drained into empty handlers so full pipe buffers cannot
             ' block the helper.
@@ -436,9 +437,12 @@ Module ModOrbAgent
             Dim Connected = False
             ' 40 polls 250 ms apart give the window about 10 s plus call time to connect.
             For I = 1 To 40
-                ' No kill on this path, because StopOrbAgent already killed the helper when it
-                ' bumped Epoch.
-                If Epoch <> Generation Then Return
+                ' A stop that ran before the window was started found no helper to kill, so the
+                ' window is killed here.
+                If Epoch <> Generation Then
+                    KillOwnedHelper()
+                    Return
+                End If
                 If Not OrbAgentRunning Then
                     Throw New InvalidOperationException("悬浮球窗口启动后退出，请检查运行组件后重试。")
                 End If
