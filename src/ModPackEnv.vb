@@ -52,7 +52,7 @@ Public Module ModPackEnv
             If line = "" OrElse line.StartsWith("#") Then Continue For
             Dim index = line.IndexOf("="c)
             If index <= 0 Then Return $"第 {LineNumber} 行缺少 ""=""：{line}"
-            Dim keyName = line.Substring(0, index).Trim()
+            Dim keyName = rawLine.Substring(0, rawLine.IndexOf("="c))
             ' Same rule as the name filter in PackEnvBashSnippet.
             If Not Regex.IsMatch(keyName, "^[A-Za-z_][A-Za-z0-9_]*$") Then
                 Return $"第 {LineNumber} 行的变量名「{keyName}」不合法：仅限字母、数字、下划线，且不以数字开头。"

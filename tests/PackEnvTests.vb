@@ -3,6 +3,8 @@ Public Class PackEnvTests
     Public Sub ValidateRefusesBadLinesAndWriteReadRoundTrips()
         Assert.Contains("第 2 行", ModPackEnv.ValidatePackEnvText("A=1" & vbLf & "no equals sign"))
         Assert.Contains("不合法", ModPackEnv.ValidatePackEnvText("1BAD=x"))
+        ' The bash loader drops a name with spaces around it, so the editor refuses it too.
+        Assert.Contains("不合法", ModPackEnv.ValidatePackEnvText("  A = 1"))
         Assert.Contains("重复", ModPackEnv.ValidatePackEnvText("A=1" & vbLf & "A=2"))
 
         Dim Profile = TestEnv.NewProfile()
