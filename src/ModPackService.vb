@@ -347,7 +347,19 @@ Public Module ModPackService
         ' The watcher starts before the readiness wait. That way startup output is logged and the
         ' Linux PID is captured while WaitServiceReady is still blocking.
         WatchServiceSession(Run, Log)
-        WaitServiceReady(Run, Log)
+        Try
+            WaitServiceReady(Run, Log)
+        Catch ex As Exception
+            ' 未就绪的服务尚未登记，在这里收掉已起来的进程（Windows 侧进程树与 WSL 侧进程组）。
+            Try
+                If Run.Proc IsNot Nothing AndAlso Not Run.Proc.HasExited Then KillProcessTree(Run.Proc.Id)
+                If Not String.IsNullOrWhiteSpace(Run.Distro) AndAlso Run.Token <> "" AndAlso Run.LinuxPid > 1 Then
+                    KillServiceGroupInDistro(Run.Distro, Run.Token, Run.LinuxPid)
+                End If
+            Catch
+            End Try
+            Throw
+        End Try
         Return Run
     End Function
 
