@@ -34,7 +34,7 @@ Public Module ModPluginCommunity
             FullName = Data("full_name")?.ToString
             Name = Data("name")?.ToString
             Author = Data("owner")?("login")?.ToString
-            Description = If(Data("description")?.ToString, "（没有描述）")
+            Description = If(String.IsNullOrEmpty(Data("description")?.ToString), "（没有描述）", Data("description").ToString)
             HtmlUrl = Data("html_url")?.ToString
             AvatarUrl = Data("owner")?("avatar_url")?.ToString
             ' Val yields 0 for a missing or non-numeric count.
