@@ -222,6 +222,7 @@ Public Module ModPluginExperience
             ' fails fast. The fallback below gets 30 seconds.
             Return NetRequestByLoader(Mirrors(0), 4000, True, True)
         Catch ex As Exception
+            ex.ThrowIfCanceled
             ' The preference is persisted only on the first direct failure. Later failures of the
             ' proxy itself change nothing.
             If Not GitHubPreferProxy Then
@@ -1345,7 +1346,7 @@ Public Module ModPluginExperience
     Private Function PatchBlockPackage(Block As String) As String
         ' Takes the first indented "name:" line of the block, stripping quotes and any trailing
         ' "#" comment. For example, "  name: '@s/p' # x" gives "@s/p".
-        Dim Match = Regex.Match(Block, "(?m)^[ \t]+name:[ \t]*['""]?([^'""#\r\n]+?)['""]?[ \t]*(#.*)?$")
+        Dim Match = Regex.Match(Block, "(?m)^[ \t]+name:[ \t]*['""]?([^'""#\r\n]+?)['""]?[ \t]*(#.*)?\r?$")
         If Not Match.Success Then Return ""
         Return Match.Groups(1).Value.Trim()
     End Function
