@@ -487,7 +487,9 @@ Public Module ModPnpmOperations
                                          For Index = 0 To Matched.Count - 1
                                              Try
                                                  Matched(Index).Quit()
-                                                 Closed.Add(Paths(Index))
+                                                 SyncLock Closed
+                                                     Closed.Add(Paths(Index))
+                                                 End SyncLock
                                              Catch ex As Exception
                                                  Logger.Warn(ex, "[Dspack Recovery] 关闭占用整合包目录的资源管理器窗口失败：" & Paths(Index), LogBehavior.ToastIfDebug)
                                              End Try
@@ -501,7 +503,9 @@ Public Module ModPnpmOperations
         ' After 4 s the method returns what has been closed so far, and the worker keeps running
         ' in the background.
         If Not Worker.Join(4000) Then Logger.Warn("[Dspack Recovery] 关闭资源管理器窗口超时，继续重试移动", LogBehavior.ToastIfDebug)
-        Return Closed
+        SyncLock Closed
+            Return New List(Of String)(Closed)
+        End SyncLock
     End Function
 
     Private Function StopOwnedPackProcesses(Root As String, Profile As String) As List(Of String)
