@@ -282,9 +282,9 @@ Module ModTaskNotifications
         Dim Id As String = CStr(Payload("contentId"))
         Dim Total As Long = CLng(Payload("totalBytes"))
         Dim Offset As Long = 0
-        ' Content is limited to 0 through 64 MiB and read in 48 KiB slices.
-        If Total < 0 OrElse Total > 64L * 1024L * 1024L Then Throw New InvalidDataException()
         Try
+            ' Content is limited to 0 through 64 MiB and read in 48 KiB slices.
+            If Total < 0 OrElse Total > 64L * 1024L * 1024L Then Throw New InvalidDataException()
             Using Text As New MemoryStream()
                 Do While Offset < Total
                     Dim Slice As JObject = Await ModLauncherLink.RequestLauncherInstanceAsync(Instance, "content.read", New JObject From {{"contentId", Id}, {"offset", Offset}, {"length", 48 * 1024}})
