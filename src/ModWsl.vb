@@ -313,8 +313,8 @@ Public Module ModWsl
             p?.Set(0.15, False, ProgressProvider.ChildrenAction.Finished)
             ' "wsl -l -v" writes UTF-16, so Unicode decoding is required here.
             Dim RawListRun = RunProcessCapture("wsl.exe", "-l -v", 15000, True)
-            ' Only a start failure means "not installed". A non-zero exit with an unparseable list
-            ' falls through and ends as NoDistro.
+            ' Only a start failure means "not installed". Any other non-zero exit lists no distro
+            ' and ends as NoDistro.
             If RawListRun.ExitCode = -1 Then
                 WslStatus = WslStates.NotInstalled
                 WslDistros.Clear()
@@ -322,7 +322,7 @@ Public Module ModWsl
                 p?.Skip(ProgressProvider.ChildrenAction.Skiped)
                 Return
             End If
-            Dim Distros = ParseDistroList(RawListRun.StdOut)
+            Dim Distros = If(RawListRun.ExitCode = 0, ParseDistroList(RawListRun.StdOut), New List(Of WslDistro))
             If Distros.Count = 0 Then
                 WslStatus = WslStates.NoDistro
                 WslDistros.Clear()
@@ -648,7 +648,7 @@ Public Module ModWsl
     Private Sub WslInstallDistro(Loader As LoaderTask(Of Integer, Integer))
         ' With "-l -q" only names are listed, so every parsed entry has IsDefault set to False.
         Dim RawListRun = RunProcessCapture("wsl.exe", "-l -q", 15000, True)
-        Dim Distros = ParseDistroList(RawListRun.StdOut)
+        Dim Distros = If(RawListRun.ExitCode = 0, ParseDistroList(RawListRun.StdOut), New List(Of WslDistro))
         If Distros.Count > 0 Then
             Logger.Info($"已存在发行版：{Distros.Select(Function(d) d.Name).Join("、")}", LogBehavior.None)
             Loader.Progress = 1
@@ -719,7 +719,7 @@ Public Module ModWsl
 
     Private Function SelectBestDistroAfter(Loader As LoaderTask(Of Integer, Integer)) As WslDistro
         Dim RawListRun = RunProcessCapture("wsl.exe", "-l -q", 15000, True)
-        Dim Distros = ParseDistroList(RawListRun.StdOut)
+        Dim Distros = If(RawListRun.ExitCode = 0, ParseDistroList(RawListRun.StdOut), New List(Of WslDistro))
         Dim SelectedName = SelectedDistroName
         Dim Distro = If(Distros.FirstOrDefault(Function(d) d.Name.Equals(SelectedName, StringComparison.OrdinalIgnoreCase)),
                         Distros.FirstOrDefault())
