@@ -60,7 +60,7 @@ Friend Class OrbCassieChat
                                           ' Whitespace hides it but still leaves Send disabled
                                           ' when idle.
                                           Placeholder.Visibility = If(Input.Text.Length = 0, Visibility.Visible, Visibility.Collapsed)
-                                          Send.IsEnabled = ModCassie.CassieBusy OrElse Not String.IsNullOrWhiteSpace(Input.Text)
+                                          UpdateSend()
                                       End Sub
         Dim FooterBorder As New Border() With {.Child = Footer, .Background = New SolidColorBrush(Color.FromRgb(&HF6, &HF7, &HF9)), .CornerRadius = New CornerRadius(18), .BorderBrush = New SolidColorBrush(Color.FromRgb(&HE7, &HEA, &HF0)), .BorderThickness = New Thickness(1), .Margin = New Thickness(6, 0, 6, 6)}
         FooterBorder.CornerRadius = New CornerRadius(16)
@@ -121,20 +121,7 @@ Friend Class OrbCassieChat
         ' All control access here goes through RunInUi, since CassieChanged is raised by ModCassie
         ' rather than by this panel.
         RunInUi(Sub()
-                    ' The stop icon shows only while busy with an empty input. While busy with
-                    ' typed text, the button sends that text as a follow-up instead.
-                    Dim Busy As Boolean = ModCassie.CassieBusy AndAlso String.IsNullOrWhiteSpace(Input.Text)
-                    If Busy Then
-                        Send.Content = New Rectangle() With {.Width = 10, .Height = 10, .RadiusX = 2, .RadiusY = 2, .Fill = Send.Foreground}
-                    Else
-                        Dim UpIcon As New Shapes.Path() With {.Data = Geometry.Parse("M 1,6 L 6,1 L 11,6 M 6,1 L 6,12"), .Width = 12, .Height = 13, .Stretch = Stretch.Uniform, .StrokeThickness = 1.8, .StrokeStartLineCap = PenLineCap.Round, .StrokeEndLineCap = PenLineCap.Round, .StrokeLineJoin = PenLineJoin.Round}
-                        UpIcon.SetBinding(Shape.StrokeProperty, New Binding("Foreground") With {.Source = Send})
-                        Send.Content = UpIcon
-                    End If
-                    Send.ToolTip = If(Busy, "停止启动鱼", "发送")
-                    ' Stays enabled while busy even with no text, so the stop action remains
-                    ' clickable. Same rule as the TextChanged handler.
-                    Send.IsEnabled = ModCassie.CassieBusy OrElse Not String.IsNullOrWhiteSpace(Input.Text)
+                    UpdateSend()
 
                     Dim ConnectedCount As Integer = ModLauncherLink.ConnectedLauncherInstances().Count()
                     ' A non-empty CassieStatus always takes precedence over the connection
@@ -197,6 +184,23 @@ Friend Class OrbCassieChat
                         End If
                     End If
                 End Sub, False)
+    End Sub
+
+    Private Sub UpdateSend()
+        ' The stop icon shows only while busy with an empty input. While busy with
+        ' typed text, the button sends that text as a follow-up instead.
+        Dim Busy As Boolean = ModCassie.CassieBusy AndAlso String.IsNullOrWhiteSpace(Input.Text)
+        If Busy Then
+            Send.Content = New Rectangle() With {.Width = 10, .Height = 10, .RadiusX = 2, .RadiusY = 2, .Fill = Send.Foreground}
+        Else
+            Dim UpIcon As New Shapes.Path() With {.Data = Geometry.Parse("M 1,6 L 6,1 L 11,6 M 6,1 L 6,12"), .Width = 12, .Height = 13, .Stretch = Stretch.Uniform, .StrokeThickness = 1.8, .StrokeStartLineCap = PenLineCap.Round, .StrokeEndLineCap = PenLineCap.Round, .StrokeLineJoin = PenLineJoin.Round}
+            UpIcon.SetBinding(Shape.StrokeProperty, New Binding("Foreground") With {.Source = Send})
+            Send.Content = UpIcon
+        End If
+        Send.ToolTip = If(Busy, "停止启动鱼", "发送")
+        ' Stays enabled while busy even with no text, so the stop action remains
+        ' clickable. Used by both Changed and the TextChanged handler.
+        Send.IsEnabled = ModCassie.CassieBusy OrElse Not String.IsNullOrWhiteSpace(Input.Text)
     End Sub
 
     Private Async Function Submit(Optional AllowStop As Boolean = False) As Task
