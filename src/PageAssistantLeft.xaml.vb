@@ -47,6 +47,7 @@ Public Class PageAssistantLeft
     End Sub
     Private Shared Sub PageChangeRun(Target As MyPageRight)
         AniStop("FrmMain PageChangeRight")
+        AniStop("PageLeft PageChange")
         If Target.Parent IsNot Nothing Then Target.SetValue(ContentPresenter.ContentProperty, Nothing)
         FrmMain.PageRight = Target
         DirectCast(FrmMain.PanMainRight.Child, MyPageRight).PageOnExit()
