@@ -521,7 +521,7 @@ Public Class PageLaunchRight
 
         Try
             '替换参数
-            Url = ArgumentReplace(Url, AddressOf WebUtility.HtmlEncode, True)
+            Url = ArgumentReplace(Url, AddressOf Uri.EscapeDataString, True)
 
             '检查文件更新
             Dim VersionCheckAddress As String
