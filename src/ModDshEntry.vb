@@ -330,8 +330,8 @@ Public Module ModDshEntry
         '若有当前版本，优先选它
         Dim CurrentVersion = GetSelectedVersionDir()
         If CurrentVersion <> "" Then
-            Dim Found2 = Entries.FirstOrDefault(Function(x) x.EntryKey = $"{EntryScopePrefix()}ver:{CurrentVersion}")
-            If Found2 IsNot Nothing Then Return Found2
+            Dim VersionEntry = Entries.FirstOrDefault(Function(x) x.EntryKey = $"{EntryScopePrefix()}ver:{CurrentVersion}")
+            If VersionEntry IsNot Nothing Then Return VersionEntry
 
         End If
         '无落锚：取首个版本实例或系统自装条目。
@@ -868,9 +868,9 @@ Public Module ModDshEntry
             '在 refs 段范围内 upsert（到下一顶层键止）
             Dim RefsEnd = Lines.Count
             For i = RefsIdx + 1 To Lines.Count - 1
-                Dim l2 = Lines(i)
+                Dim RefLine = Lines(i)
                 ' refs ends at the next unindented line that is not a comment.
-                If l2.Length > 0 AndAlso Not l2.StartsWith(" ") AndAlso Not l2.StartsWith(vbTab) AndAlso Not l2.TrimStart().StartsWith("#") Then
+                If RefLine.Length > 0 AndAlso Not RefLine.StartsWith(" ") AndAlso Not RefLine.StartsWith(vbTab) AndAlso Not RefLine.TrimStart().StartsWith("#") Then
                     RefsEnd = i : Exit For
                 End If
             Next

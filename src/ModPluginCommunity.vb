@@ -61,10 +61,10 @@ Public Module ModPluginCommunity
         ReadOnly Property DisplayInfo As String
             Get
                 Dim Info As New List(Of String) From {Description}
-                Dim Sub1 As New List(Of String)
-                If Language <> "" Then Sub1.Add(Language)
-                Sub1.Add($"更新于 {LastUpdate:yyyy-MM-dd}")
-                Info.Add(Sub1.Join(" · "))
+                Dim Details As New List(Of String)
+                If Language <> "" Then Details.Add(Language)
+                Details.Add($"更新于 {LastUpdate:yyyy-MM-dd}")
+                Info.Add(Details.Join(" · "))
                 Return Info.Join(vbCrLf)
             End Get
         End Property

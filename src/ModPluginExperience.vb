@@ -479,19 +479,19 @@ Public Module ModPluginExperience
             Profile = JObject.Parse(Result.Item2)
         End If
         'dependencies 中的每一项即一个插件；没有时清单为空。
-        Dim Result2 As New List(Of InstalledPluginEntry)
+        Dim Plugins As New List(Of InstalledPluginEntry)
         ' Each key under "dependencies" is one plugin. Version holds the raw spec value, such as
         ' "^1.2.3" or "github:owner/repo#tag".
         Dim Deps = TryCast(Profile("dependencies"), JObject)
         If Deps IsNot Nothing Then
             For Each Prop In Deps.Properties()
-                Result2.Add(New InstalledPluginEntry With {.Name = Prop.Name, .Version = Prop.Value.ToString})
+                Plugins.Add(New InstalledPluginEntry With {.Name = Prop.Name, .Version = Prop.Value.ToString})
             Next
         End If
         ' Every read replaces the cached list for this target, which CachedPluginState reads
         ' without any I/O.
-        InstalledCache(Target.Key) = Result2
-        Return Result2
+        InstalledCache(Target.Key) = Plugins
+        Return Plugins
     End Function
 
     ''' <summary>目标当前的插件操作任务；无则返回 Nothing。</summary>
@@ -528,12 +528,12 @@ Public Module ModPluginExperience
             Dim CheckTarget As New LoaderTask(Of Integer, Integer)("检查安装目标",
                 Sub(t)
                     SyncLock OperationLock
-                        Dim Current2 = CurrentPluginOperation(Target)
+                        Dim Registered = CurrentPluginOperation(Target)
                         ' This re-checks under the lock when the task actually runs. Another
                         ' operation may have registered for this key between StartPluginOperation
                         ' returning and this task starting. "IsNot Operation" keeps the check from
                         ' rejecting its own entry.
-                        If Current2 IsNot Nothing AndAlso Current2 IsNot Operation AndAlso (Current2.State = LoadState.Loading OrElse Current2.State = LoadState.Waiting) Then Throw New Exception("此环境已有插件任务正在执行，请稍后重试。")
+                        If Registered IsNot Nothing AndAlso Registered IsNot Operation AndAlso (Registered.State = LoadState.Loading OrElse Registered.State = LoadState.Waiting) Then Throw New Exception("此环境已有插件任务正在执行，请稍后重试。")
                         ' Registration is asserted again here, so a combo that is restarted takes
                         ' the slot back for this target.
                         Operations(Target.Key) = Operation
@@ -1157,16 +1157,16 @@ Public Module ModPluginExperience
 
     ''' <summary>执行 dsh plugin allow-version / disallow-version &lt;spec&gt;。</summary>
     Public Function RunPluginAllowVersion(Target As PluginTarget, Spec As String, Removing As Boolean) As (Integer, String, String)
-        Dim Sub2 As String = If(Removing, "disallow-version", "allow-version")
+        Dim SubCommand As String = If(Removing, "disallow-version", "allow-version")
         If Target.IsNative Then
             Dim Info = FindWinDsh("")
             If Info Is Nothing Then Throw New Exception("尚未安装 Windows 原生 dsh。")
-            Dim Cmd = $"{QuoteWindowsArgument(Target.Executable)} plugin {Sub2} {QuoteWindowsArgument(Spec)}"
+            Dim Cmd = $"{QuoteWindowsArgument(Target.Executable)} plugin {SubCommand} {QuoteWindowsArgument(Spec)}"
             Return RunWinCapture("cmd.exe", "/c """ & Cmd & """", 60000, FindWinNode(), Info,
                 New Dictionary(Of String, String) From {{"DSH_HOME", DshHomeForProcess(Target.Profile)}}, Nothing, Nothing, Nothing)
         End If
         Dim ProgramPath = If(Target.Executable.StartsWith("~/"), """$HOME""/" & QuoteBashArgument(Target.Executable.Substring(2)), QuoteBashArgument(Target.Executable))
-        Dim Script = "export DSH_HOME=" & DshHomeForProfileBashExpr(Target.Profile) & "; " & ProgramPath & " plugin " & Sub2 & " " & QuoteBashArgument(Spec)
+        Dim Script = "export DSH_HOME=" & DshHomeForProfileBashExpr(Target.Profile) & "; " & ProgramPath & " plugin " & SubCommand & " " & QuoteBashArgument(Spec)
         Return RunProcessCapture("wsl.exe", $"-d {QuoteWindowsArgument(Target.Distro)} --exec bash -lc {QuoteWindowsArgument(Script)}", 60000, False, True)
     End Function
 

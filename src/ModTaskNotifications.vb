@@ -222,9 +222,9 @@ Module ModTaskNotifications
                         Watches.Add(Follow, New JObject From {{"instanceId", Id}, {"connectionId", Instance("connectionId")}, {"sessionId", SessionId}, {"label", Instance("label")}, {"title", If(CStr(Task.SelectToken("projections.values.title")), "任务")}})
                     End SyncLock
 
-                    Dim Result2 As JObject
+                    Dim Subscribed As JObject
                     Try
-                        Result2 = Await ModLauncherLink.RequestLauncherInstanceAsync(Id, "session.subscribe", New JObject From {{"subscriptionId", Follow}, {"sessionId", SessionId}, {"maxMessages", 10}})
+                        Subscribed = Await ModLauncherLink.RequestLauncherInstanceAsync(Id, "session.subscribe", New JObject From {{"subscriptionId", Follow}, {"sessionId", SessionId}, {"maxMessages", 10}})
                     Catch
                         ' The pending watch is removed before rethrowing. The outer Catch then
                         ' records PollIssue and ends this poll.
@@ -233,14 +233,14 @@ Module ModTaskNotifications
                         End SyncLock
                         Throw
                     End Try
-                    If CBool(Result2("ok")) Then
+                    If CBool(Subscribed("ok")) Then
                         SyncLock NoticeGate
                             If Monitor Is Nothing OrElse Epoch <> MonitorEpoch Then
                                 Unwatch(Follow, Id)
                                 Exit Sub
                             End If
                         End SyncLock
-                        Dim Hello As JToken = Await ReadNoticePayload(Id, Result2.SelectToken("result.opening"))
+                        Dim Hello As JToken = Await ReadNoticePayload(Id, Subscribed.SelectToken("result.opening"))
                         ' Opening records are replayed only when the header is not seeded. Seq
                         ' dedupe in RecordCompletion still drops anything already recorded.
                         If Not CBool(Hello.SelectToken("header.isSeeded")) Then
