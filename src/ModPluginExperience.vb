@@ -1260,7 +1260,7 @@ Public Module ModPluginExperience
         If UpdateCheckCache.TryGetValue(P.Name, Entry) Then
             ' The cache is keyed by package name only, so results are shared across targets. Empty
             ' results are cached too, so a missing release is not retried within the window.
-            If (Date.Now - Entry.Item1).TotalMinutes < 30 Then Return Entry.Item2
+            If (Date.Now - Entry.Item1).TotalMinutes < UpdateCheckTtlMinutes Then Return Entry.Item2
         End If
         Dim Latest As String = ""
         If P.Version.Contains("github") Then
