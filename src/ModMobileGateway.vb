@@ -140,8 +140,7 @@ Partial Public Module ModMobileGateway
             ' A second start returns the running port, and a different DataDirectory or
             ' PreferredPort is ignored.
             If Listener IsNot Nothing Then
-                Dim CurrentPort = CType(Listener.LocalEndpoint, IPEndPoint).Port
-                Return CurrentPort
+                Return CType(Listener.LocalEndpoint, IPEndPoint).Port
             End If
             Root = If(DataDirectory, Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "DSHL", "Mobile"))
             Directory.CreateDirectory(Root)
