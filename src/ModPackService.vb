@@ -150,15 +150,9 @@ Public Module ModPackService
                         Backing.Add(Run)
                     Else
                         ' 启动期间入口已被停止：收掉刚起来的服务。
-                        Try
-                            ' The kill runs inside the lock, so the late process is gone before
-                            ' any other caller can see the entry state.
-                            If Run.Proc IsNot Nothing AndAlso Not Run.Proc.HasExited Then KillProcessTree(Run.Proc.Id)
-                            If Not String.IsNullOrWhiteSpace(Run.Distro) AndAlso Run.Token <> "" AndAlso Run.LinuxPid > 1 Then
-                                KillServiceGroupInDistro(Run.Distro, Run.Token, Run.LinuxPid)
-                            End If
-                        Catch
-                        End Try
+                        ' The kill runs inside the lock, so the late process is gone before
+                        ' any other caller can see the entry state.
+                        KillUnregisteredRun(Run)
                     End If
                 End SyncLock
             Catch ex As Exception
@@ -350,14 +344,8 @@ Public Module ModPackService
         Try
             WaitServiceReady(Run, Log)
         Catch ex As Exception
-            ' 未就绪的服务尚未登记，在这里收掉已起来的进程（Windows 侧进程树与 WSL 侧进程组）。
-            Try
-                If Run.Proc IsNot Nothing AndAlso Not Run.Proc.HasExited Then KillProcessTree(Run.Proc.Id)
-                If Not String.IsNullOrWhiteSpace(Run.Distro) AndAlso Run.Token <> "" AndAlso Run.LinuxPid > 1 Then
-                    KillServiceGroupInDistro(Run.Distro, Run.Token, Run.LinuxPid)
-                End If
-            Catch
-            End Try
+            ' 未就绪的服务尚未登记，在这里收掉已起来的进程。
+            KillUnregisteredRun(Run)
             Throw
         End Try
         Return Run
@@ -563,6 +551,17 @@ Public Module ModPackService
         End Try
         Return Result
     End Function
+
+    ''' <summary>收掉一个没有登记的服务：Windows 侧进程树与 WSL 侧进程组，失败时不抛出。</summary>
+    Private Sub KillUnregisteredRun(Run As ServiceRun)
+        Try
+            If Run.Proc IsNot Nothing AndAlso Not Run.Proc.HasExited Then KillProcessTree(Run.Proc.Id)
+            If Not String.IsNullOrWhiteSpace(Run.Distro) AndAlso Run.Token <> "" AndAlso Run.LinuxPid > 1 Then
+                KillServiceGroupInDistro(Run.Distro, Run.Token, Run.LinuxPid)
+            End If
+        Catch
+        End Try
+    End Sub
 
     ''' <summary>结束 <paramref name="Pid"/> 及其子孙进程（taskkill /T /F）。</summary>
     Private Sub KillProcessTree(Pid As Integer)
