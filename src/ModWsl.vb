@@ -322,7 +322,7 @@ Public Module ModWsl
                 p?.Skip(ProgressProvider.ChildrenAction.Skiped)
                 Return
             End If
-            Dim Distros = If(RawListRun.ExitCode = 0, ParseDistroList(RawListRun.StdOut), New List(Of WslDistro))
+            Dim Distros = ParseDistroList(RawListRun)
             If Distros.Count = 0 Then
                 WslStatus = WslStates.NoDistro
                 WslDistros.Clear()
@@ -370,14 +370,16 @@ Public Module ModWsl
     ''' <summary>
     ''' 解析 wsl.exe 的原始输出
     ''' </summary>
-    ''' <param name="Output">调用 wsl.exe -l -v 的输出</param>
+    ''' <param name="Run">调用 wsl.exe -l -v 的结果</param>
     ''' <returns></returns>
-    Private Function ParseDistroList(Output As String) As List(Of WslDistro)
+    Private Function ParseDistroList(Run As (ExitCode As Integer, StdOut As String, StdErr As String)) As List(Of WslDistro)
         Dim Result As New List(Of WslDistro)
+        ' A failed list prints an explanation, not distros, so it lists none.
+        If Run.ExitCode <> 0 Then Return Result
         ' Example line: "* Ubuntu Running 2" gives Name "Ubuntu", IsDefault True, State "Running",
         ' WslVersion 2. With "-l -q" each line holds only a name, so State is empty and IsDefault
         ' is false.
-        For Each RawLine In Output.Split({vbCrLf, vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries)
+        For Each RawLine In Run.StdOut.Split({vbCrLf, vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries)
             Dim line = RawLine.Trim()
             ' Header lines are recognised by their English or Chinese prefixes. An unrecognised
             ' header would be parsed as a distro named by its first word.
@@ -648,7 +650,7 @@ Public Module ModWsl
     Private Sub WslInstallDistro(Loader As LoaderTask(Of Integer, Integer))
         ' With "-l -q" only names are listed, so every parsed entry has IsDefault set to False.
         Dim RawListRun = RunProcessCapture("wsl.exe", "-l -q", 15000, True)
-        Dim Distros = If(RawListRun.ExitCode = 0, ParseDistroList(RawListRun.StdOut), New List(Of WslDistro))
+        Dim Distros = ParseDistroList(RawListRun)
         If Distros.Count > 0 Then
             Logger.Info($"已存在发行版：{Distros.Select(Function(d) d.Name).Join("、")}", LogBehavior.None)
             Loader.Progress = 1
@@ -719,7 +721,7 @@ Public Module ModWsl
 
     Private Function SelectBestDistroAfter(Loader As LoaderTask(Of Integer, Integer)) As WslDistro
         Dim RawListRun = RunProcessCapture("wsl.exe", "-l -q", 15000, True)
-        Dim Distros = If(RawListRun.ExitCode = 0, ParseDistroList(RawListRun.StdOut), New List(Of WslDistro))
+        Dim Distros = ParseDistroList(RawListRun)
         Dim SelectedName = SelectedDistroName
         Dim Distro = If(Distros.FirstOrDefault(Function(d) d.Name.Equals(SelectedName, StringComparison.OrdinalIgnoreCase)),
                         Distros.FirstOrDefault())
