@@ -320,6 +320,7 @@ Public Module ModDistribution
             Sub(Task)
                 If Directory.Exists(TargetDir) Then Directory.Delete(TargetDir, True)
                 Directory.CreateDirectory(TargetDir)
+                Dim TargetRoot = Path.GetFullPath(TargetDir).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
                 Using zip = FileUtils.OpenZip(FileAddress, Nothing)
                     ' Entries with an empty Name are directory entries. Folders are created from
                     ' the file paths instead.
@@ -339,7 +340,6 @@ Public Module ModDistribution
                         Dim DestPath = Path.GetFullPath(Path.Combine(TargetDir, ep.Replace("/"c, Path.DirectorySeparatorChar)))
                         ' The resolved path must stay inside the target environment folder. An entry
                         ' that escapes it through ".." or a rooted path aborts the task.
-                        Dim TargetRoot = Path.GetFullPath(TargetDir).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
                         If Not DestPath.StartsWith(TargetRoot, StringComparison.OrdinalIgnoreCase) Then
                             Throw New Exception("整合包包含越界路径，已拒绝：" & entry.FullName)
                         End If

@@ -454,8 +454,8 @@ Public Module ModDspack
                                                                      If Actual <> ExpectedHash.ToLowerInvariant() Then Throw New Exception($"vendor/{VFile} 的 sha256 校验不符（期望 {ExpectedHash}，实际 {Actual}），整合包可能已损坏。")
                                                                      If P.Key.Split("/"c, "\"c).Any(Function(S) S = "" OrElse S = "." OrElse S = "..") Then Throw New Exception($"vendor 依赖名 {P.Key} 含非法路径段。")
                                                                      If IsNativeImport Then
-                                                                         Dim PkgTarget = Path.Combine(ModDshHome.DshProfileDirForNative(Profile), "node_modules", P.Key.Replace("/"c, Path.DirectorySeparatorChar))
                                                                          Dim ModulesRoot = Path.GetFullPath(Path.Combine(ModDshHome.DshProfileDirForNative(Profile), "node_modules"))
+                                                                         Dim PkgTarget = Path.Combine(ModulesRoot, P.Key.Replace("/"c, Path.DirectorySeparatorChar))
                                                                          If Not Path.GetFullPath(PkgTarget).StartsWith(ModulesRoot.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then Throw New Exception($"vendor 依赖名 {P.Key} 指向 node_modules 之外。")
                                                                          Directory.CreateDirectory(PkgTarget)
                                                                          Dim NodeInfo = ModWinRuntime.FindWinNode()
