@@ -1201,7 +1201,7 @@ Public Module ModDshEntry
             If OursByKey.TryGetValue(Entry.Key, OursEntry) Then
                 ' Starts False: with no base text, an unmarked block shared by ours and theirs
                 ' takes the theirs version.
-                Dim useOurs As Boolean
+                Dim useOurs As Boolean = False
                 If PatchBlockIsManaged(OursEntry) Then
                     useOurs = True
                 ElseIf BaseByKey IsNot Nothing Then ' 自定义手改检查

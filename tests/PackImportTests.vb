@@ -58,6 +58,15 @@ Public Class PackImportTests
     End Sub
 
     <Fact>
+    Public Sub PackUpdateMergeKeepsManagedBlocksAndTakesTheNewPacksOthers()
+        Dim Managed = "# DSHL-MANAGED" & vbLf & "- id: llm-deepseek" & vbLf & "  config:" & vbLf & "    apiKeyEnv: DSHL_KEY_A" & vbLf
+        Dim Ours = Managed & "- id: p" & vbLf & "  config:" & vbLf & "    a: 1" & vbLf
+        Dim Theirs = "- id: llm-deepseek" & vbLf & "  config: {}" & vbLf & "- id: p" & vbLf & "  config:" & vbLf & "    a: 2" & vbLf
+        ' Without the old pack's text, an unmarked block both sides share takes the new pack's version.
+        Assert.Equal(Managed & "- id: p" & vbLf & "  config:" & vbLf & "    a: 2" & vbLf, ModDshEntry.MergePatchForPackUpdate(Nothing, Ours, Theirs))
+    End Sub
+
+    <Fact>
     Public Sub ExportedProfileIsADspackWithoutSecrets()
         Dim Profile = TestEnv.NewProfile()
         Dim Dir = ModDshHome.DshProfileDirForNative(Profile)
