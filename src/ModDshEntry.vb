@@ -968,8 +968,8 @@ Public Module ModDshEntry
         If Entry Is Nothing OrElse String.IsNullOrWhiteSpace(Entry.Profile) Then Exit Sub
         Dim Meta = GetEntryMeta(Entry.EntryKey)
         ' Example: profile "my-pack" gives the ref name "DSHL_KEY_MY_PACK"; every character that
-        ' is not a letter or digit becomes "_".
-        Dim WsKeyEnv = "DSHL_KEY_" & String.Concat(Entry.Profile.ToUpperInvariant().Select(Function(c) If(Char.IsLetterOrDigit(c), c, "_"c)))
+        ' is not an ASCII letter or digit becomes "_".
+        Dim WsKeyEnv = "DSHL_KEY_" & String.Concat(Entry.Profile.ToUpperInvariant().Select(Function(c) If(Char.IsAsciiLetterOrDigit(c), c, "_"c)))
 
         Dim IsWin = IsWinRuntimeMode()
         Dim OldText As String = ""

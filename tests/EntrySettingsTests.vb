@@ -3,7 +3,9 @@
 Public Class EntrySettingsTests
     <Fact>
     Public Sub EntryUpstreamIsAManagedPatchBlockBesideTheUsersOwn()
-        Dim Profile = TestEnv.NewProfile()
+        Dim Name = TestEnv.NewProfile()
+        ' A non-ASCII letter in the profile becomes "_" in the credential ref name.
+        Dim Profile = Name & "包"
         Dim Dir = Path.Combine(ModDshHome.PackHomeNative(Profile), "profiles", Profile)
         Directory.CreateDirectory(Dir)
         File.WriteAllText(Path.Combine(Dir, "package.json"), "{}")
@@ -17,7 +19,7 @@ Public Class EntrySettingsTests
             ModDshEntry.SetEntryUpstream(Key, "https://api.deepseek.com/v1", "sk-entry")
             Dim Entry = ModDshEntry.ListDshEntries().Single(Function(e) e.EntryKey = Key)
             ModDshEntry.ApplyEntryUpstream(Entry)
-            Dim KeyEnv = "DSHL_KEY_" & Profile.ToUpperInvariant()
+            Dim KeyEnv = "DSHL_KEY_" & Name.ToUpperInvariant() & "_"
             Assert.Equal(Own & "# DSHL-MANAGED" & vbLf & "- id: llm-deepseek" & vbLf & "  config:" & vbLf &
                          "    baseURL: ""https://api.deepseek.com""" & vbLf & "    apiKeyEnv: " & KeyEnv & vbLf, File.ReadAllText(PatchPath))
             Assert.Contains(KeyEnv & ": ""sk-entry""", File.ReadAllText(Path.Combine(ModDshHome.PackHomeNative(Profile), ".credentials.yaml")))
