@@ -339,7 +339,7 @@ Public Module ModMarkdown
         End While
         If Items.Count = 0 Then Return Index
         Dim Pos = 0
-        Dim Tree = BuildTree(Items, Pos, Items(0).Indent)
+        Dim Tree = BuildTree(Items, Pos, Items.Min(Function(Item) Item.Indent))
         For Each ListBlock In BuildListBlocks(Tree, 0, LinkBase, ImageBase, Owner)
             Doc.Blocks.Add(ListBlock)
         Next
